@@ -272,15 +272,15 @@ Partial Public Class BookingService
                 If lv_KgDirekt = 1 Then
                     Select Case AActiveFkt1.ToUpper
                         Case "INFO"
-                            AktAction = kt100_Var.ktAction.ktacKoInfo
+                            AktAction = kt100_Var.ktAction.ktacInfo
                         Case "FUNKTION1"
-                            AktAction = kt100_Var.ktAction.ktacKoInfo
+                            AktAction = kt100_Var.ktAction.ktacInfo
                         Case "STATUS"
                             AktAction = kt100_Var.ktAction.ktacStatus
                         Case "GKZUO"
-                            AktAction = kt100_Var.ktAction.ktacGKZUO
+                            AktAction = kt100_Var.ktAction.KgAssignAction
                         Case "TRM_PRTINFO"
-                            AktAction = kt100_Var.ktAction.ktacPrtinfo
+                            AktAction = kt100_Var.ktAction.ktacInfoPrint
                         Case "ADMIN"
                             AktAction = kt100_Var.ktAction.ktacIgnore
                         Case "TA06GK"
@@ -292,13 +292,13 @@ Partial Public Class BookingService
                         Case "FASERIE"
                             AktAction = kt100_Var.ktAction.ktacFAserie
                         Case "FABUDAU" 'Buchung inkl Dauerbuchung
-                            AktAction = kt100_Var.ktAction.ktacFABuDau
+                            AktAction = kt100_Var.ktAction.ktacFABD
                         Case "WEBINTRA", "WEBPIC"
-                            AktAction = kt100_Var.ktAction.ktacWebIntra
+                            AktAction = kt100_Var.ktAction.ktacWEB
                         Case "WEBBTNACT"
-                            AktAction = kt100_Var.ktAction.ktacWebBtnAct
+                            AktAction = kt100_Var.ktAction.ktacWEBAct
                         Case "FKTLST"
-                            AktAction = kt100_Var.ktAction.ktacFKTLIST
+                            AktAction = kt100_Var.ktAction.ktacList
                         Case "FAADMINGK"
                             AktAction = kt100_Var.ktAction.ktacFAAdminGK
                         Case "FAADMIN"

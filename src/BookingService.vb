@@ -54,7 +54,7 @@ Partial Public Class BookingService
     Public Shared Event DoSKKorr As DoSKKorrEventHandler
     Public Shared Event DoSKShowHelp As DoSKShowHelpEventHandler
     Public Shared Event DoSKScan As DoSKScanEventHandler
-    Public Shared Event SkManual As DoSKManEventHandler
+    Public Shared Event DoSKMan As DoSKManEventHandler
     Public Shared Event DoSKShowInfo As DoSKShowInfoEventHandler
     Public Shared Event DoSKUser As DoSKUserEventHandler
     Public Shared Event DoSKNetwork As DoSKNetworkEventHandler

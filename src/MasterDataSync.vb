@@ -125,7 +125,7 @@ Public Class MasterDataSync
     End Function
     ''' <summary>
     ''' First tries to load terminal configuration from the database. It returns the status text
-    ''' of that attempt.
+    ''' of that attempt, or "Create X998" when the written file filled the terminal parameters.
     ''' </summary>
     Function X998Create() As String
         Dim xDr As DataRow
@@ -140,10 +140,10 @@ Public Class MasterDataSync
         'Versuch die X998Daten von Netzwerk aus DB zu lesen
         lret = X998LoadFromDB(G_TerminalName)
 
-        ' Only an empty status leads here. The existing local file is then used to fill the
-        ' terminal parameters.
-        If lret.Length = 0 Then
-            'Es wurden keine Daten empfangen
+        ' Only a written file leads here. The local file is then used to fill the terminal
+        ' parameters.
+        If lret = "X998 geschrieben" Then
+            'Es wurden Daten empfangen
             lExist = True
             lret = "Create X998"
             d_LastWrite = Now

@@ -1,7 +1,7 @@
 Imports SBSTools
 
 
-Module kt100_Var
+Public Module kt100_Var
     Public Const cTrmFkt1Info = "INFO"
     Public Const cTrmFkt1Status = "STATUS"
     Public Const TerminalFunctionGKZuo = "GKZUO"
@@ -157,7 +157,6 @@ Module kt100_Var
         If (Not Aclv_Params Is Nothing) Then
             ltScanner = Aclv_Params.GetValue(ctppr_scanner)
 
-            If (IsNumeric(ltScanner)) Then
                 Select Case ltScanner
                     Case "TS"
                         kt001_GetScannerTyp = ktScanTyp.TsScanner
@@ -166,7 +165,6 @@ Module kt100_Var
                     Case "TP"
                         kt001_GetScannerTyp = ktScanTyp.TpScanner
                 End Select
-            End If
         End If
     End Function
 
@@ -241,6 +239,7 @@ Module kt100_Var
         ktacList
         ktacFAAdminGK
         ktacFAAdmin
+        ktacNextPNr
     End Enum
 
     ''' <summary>
