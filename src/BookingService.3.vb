@@ -652,6 +652,7 @@ Partial Public Class BookingService
     End Function
 
     Public Shared Function T910Load(ByVal ANr As String) As Boolean
+        Return T910Read(G_TerminalServer, G_ScanCardNo, ANr, WorkTable, WorkRow)
     End Function
 
     Public Shared Sub S995Log(ByVal AJobId As String, ByVal ATerminal As String, ByVal ATrace As String, ByVal APlatz As String,

@@ -182,6 +182,7 @@ Partial Public Class BookingService
 
         '---------------------------------
         If gkendcheck = True Then
+            lret = EndTA51GKCheck()
         End If
         Return lret
     End Function

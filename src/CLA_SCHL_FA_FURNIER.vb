@@ -202,7 +202,7 @@ Public Class CLA_SCHL_FA_FURNIER
 
                 sXMLTA06 = SBSTools.DataService.XMLFromCl("TA06_FAD1", Cl_TA06)
 
-                SBSTools.DataService.XML_InsertRecord("TA05_FAK1", sAkPos, sXMLTA06, sXMLTA06, DateImport, False, Nothing, False)
+                SBSTools.DataService.XML_InsertRecord("TA06_FAD1", sAkPos, sXMLTA06, sXMLTA06, DateImport, False, Nothing, False)
             Next i
 
         End If
