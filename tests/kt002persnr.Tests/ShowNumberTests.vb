@@ -52,4 +52,35 @@ Public Class ShowNumberTests
         Assert.Equal("1001", Show("1001"))
     End Sub
 
+    <Fact>
+    Public Sub ForDemoTheLowerCaseEndCodeIsRemoved()
+        TestEnv.Start("KundenKn=DEMO")
+        Assert.Equal("1001", Show("1001end", "END"))
+        Assert.Equal("1001END", Show("1001END", "END"))
+    End Sub
+
+    <Fact>
+    Public Sub AChangeOfReachabilityRaisesDoSKNetworkAndMovesHeldBackFiles()
+        Dim lDir As String = TestEnv.Start()
+        Dim lDb As String = IO.Path.Combine(lDir, "db")
+        Dim lSeen As New List(Of Boolean)
+        Dim lNetwork As BookingService.DoSKNetworkEventHandler = Sub(S, V) lSeen.Add(V)
+        AddHandler BookingService.DoSKNetwork, lNetwork
+        Try
+            IO.Directory.Move(lDb, lDb & "_away")
+            Show("1001")
+            Show("1001")
+            Assert.Equal({False}, lSeen.ToArray)
+
+            IO.Directory.Move(lDb & "_away", lDb)
+            IO.Directory.CreateDirectory(IO.Path.Combine(lDir, "data", "offline"))
+            IO.File.WriteAllText(IO.Path.Combine(lDir, "data", "offline", "held.txt"), "")
+            Show("1001")
+            Assert.Equal({False, True}, lSeen.ToArray)
+            Assert.True(IO.File.Exists(IO.Path.Combine(lDir, "data", "held.txt")))
+        Finally
+            RemoveHandler BookingService.DoSKNetwork, lNetwork
+        End Try
+    End Sub
+
 End Class

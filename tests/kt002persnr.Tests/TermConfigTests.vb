@@ -33,4 +33,43 @@ Public Class TermConfigTests
         Assert.Equal("4711", BookingService.TerminalNr)
     End Sub
 
+    <Fact>
+    Public Sub WithoutTheFileX998CreateLoadsItFromTheDatabase()
+        Dim lDir As String = TestEnv.Start()
+
+        Assert.Equal("Create X998", BookingService.InitTermConfig())
+
+        Assert.True(IO.File.Exists(IO.Path.Combine(lDir, "data", "X998.xml")))
+        Assert.Equal("P", clv_TrmParams.GetValue("X998_PAUSE"))
+        Assert.Equal("01", BookingService.TerminalNr)
+        Assert.Equal(ktScanTyp.TsScanner, ScanTyp)
+    End Sub
+
+    <Fact>
+    Public Sub OnATerminalServerTheConfigurationComesFromTheDatabase()
+        Dim lDir As String = TestEnv.Start("TerminalServer=1")
+
+        Assert.Equal("True hier ich bin?", BookingService.InitTermConfig())
+        Assert.Equal("T01", AppContext.G_User.UserId)
+        Assert.True(IO.File.Exists(IO.Path.Combine(lDir, "data", "X998-01.xml")))
+
+        SysVar.G_TerminalName = "02"
+        Assert.Equal("nicht neu geladen", BookingService.InitTermConfig())
+    End Sub
+
+    <Fact>
+    Public Sub GettersAnswerFromTheLoadedRows()
+        TestEnv.Start()
+        BookingService.InitTermConfig()
+        Assert.Equal("", BookingService.T910NrGet())
+        Assert.True(BookingService.T910Load("1001"))
+        BookingService.T905Read("P1")
+
+        Assert.Equal("1001", BookingService.T910NrGet())
+        Assert.Equal("P1", BookingService.T905NrGet())
+        Assert.Equal("Presse 1", BookingService.gtv("T905_Bez"))
+        Assert.Null(BookingService.gtv("TA05_FA_Nr"))
+        Assert.Equal(ktScanTyp.TsScanner, BookingService.GetScannerTyp(clv_TrmParams))
+    End Sub
+
 End Class
