@@ -134,7 +134,7 @@ Partial Public Class BookingService
             Case 1
             Case 2
             Case 3 'FA ANr scannen
-                AktAction = PruefPnr_TA05(AScanValue, "T905NR", "TA05NR", AppModScreen2, False, AActiveFkt1, AMsgFkt, AMsg, AMsgDlg)
+                AktAction = PruefPnr_TA05(AScanValue, T905_NrSelected, "TA05NR", AppModScreen2, False, AActiveFkt1, AMsgFkt, AMsg, AMsgDlg)
             Case 5
             Case 7
             Case 9

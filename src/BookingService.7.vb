@@ -303,7 +303,7 @@ Partial Public Class BookingService
             ksql = ksql & "'" & G_Comp.Nr & "'"
             ksql = ksql & ",'" & drta06buch("TA06_FA_Nr") & "'"
             ksql = ksql & ",'" & drta06buch("TA06_FA_AgNr") & "'"
-            ksql = ksql & "," & AMengeGut.ToString
+            ksql = ksql & "," & Replace(AMengeGut, ",", ".")
             ksql = ksql & "," & APersNr.ToString
             ksql = ksql & ",'" & G_TerminalName & "'"
             ksql = ksql & ",'" & G_User.UserId & "'"
@@ -390,8 +390,8 @@ Partial Public Class BookingService
         ksql = ksql & ",'" & drta06("TA06_BelegNr") & "'"
         ksql = ksql & ",'" & BuchTS & "'"
         ksql = ksql & ",'" & BuchEndeTS & "'"
-        ksql = ksql & "," & AVal1.ToString
-        ksql = ksql & "," & AMengeGut.ToString
+        ksql = ksql & "," & Replace(AVal1, ",", ".")
+        ksql = ksql & "," & Replace(AMengeGut, ",", ".")
         ksql = ksql & "," & APersNr.ToString
         ksql = ksql & ",'" & G_TerminalName & "'"
         ksql = ksql & ",'" & G_User.UserId & "'"
