@@ -151,7 +151,6 @@ Namespace SBSTools
                 For Each lSet As Match In Regex.Matches(Unprefix(lM.Groups("set").Value, lTable.TableName), "(?<col>\w+)\s*=\s*(?<val>'(?:[^']|'')*'|[^,\s]+)")
                     Dim lValue As String = lSet.Groups("val").Value
                     Dim lObj As Object = If(lValue.StartsWith("'"), lValue.Substring(1, lValue.Length - 2).Replace("''", "'"), CObj(lValue))
-                    If lValue.ToUpper = "NULL" Then lObj = DBNull.Value
                     For Each lRow As DataRow In lRows
                         lRow(lSet.Groups("col").Value) = lObj
                     Next
