@@ -205,7 +205,7 @@ Public Class MasterDataSync
         If Not ATerminalServer Then
             'mit XML
             If dt Is Nothing Then
-                fs = to001_Msg.to001_GetFile("X998.xml", SysVar.Gs_DATAPATH, False)
+                fs = to001_Msg.to001_GetFile(x998xml, SysVar.Gs_DATAPATH, False)
                 If fs IsNot Nothing Then
                     fs.Close()
                     ds.ReadXml(fs.Name)

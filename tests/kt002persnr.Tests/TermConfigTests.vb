@@ -46,6 +46,20 @@ Public Class TermConfigTests
     End Sub
 
     <Fact>
+    Public Sub WithTheConfigurationFromTheHostTheTerminalsOwnFileIsCreatedThenRead()
+        Dim lDir As String = TestEnv.Start("CfgFromHost=1")
+        Assert.Equal("Create X998", BookingService.InitTermConfig())
+        Assert.True(IO.File.Exists(IO.Path.Combine(lDir, "data", "X998-01.xml")))
+        Assert.Equal({"01", ktScanTyp.TsScanner.ToString}, {BookingService.TerminalNr, ScanTyp.ToString})
+
+        ' The next start of the program reads the file.
+        BookingService.TerminalNr = "" : ScanTyp = ktScanTyp.ktscNone : clv_TrmParams = Nothing
+        BookingService.Init()
+        Assert.Equal("", BookingService.InitTermConfig())
+        Assert.Equal({"01", ktScanTyp.TsScanner.ToString}, {BookingService.TerminalNr, ScanTyp.ToString})
+    End Sub
+
+    <Fact>
     Public Sub OnATerminalServerTheConfigurationComesFromTheDatabase()
         Dim lDir As String = TestEnv.Start("TerminalServer=1")
 
