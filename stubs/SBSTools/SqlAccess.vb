@@ -2,8 +2,10 @@
 ' run here. A database is a folder of XML files, one per table (DataTable.WriteXml with its
 ' schema), named by the connection string; it is held in memory as a DataSet and a changed table
 ' is saved back to its file. SQL runs on the DataTables: SELECT [TOP n] *|count(*) AS x FROM t
-' [WHERE …] [ORDER BY …], UPDATE t SET c = v WHERE …, SELECT * FROM ksmaster.dbo.kstf_X(…) reads
-' the table kstf_X, and EXEC …kspr_X … is only written to the table Journal with its routine.
+' [WHERE …] [ORDER BY …] and UPDATE t SET c = v WHERE …; SELECT * FROM ksmaster.dbo.kstf_X(…)
+' computes the function's rows from the tables and its arguments, and WHERE/ORDER BY apply to them
+' (StandInRoutines). EXEC …kspr_X … is written to the table Journal with its routine, and the
+' procedures whose bookings the code reads back also store them.
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 
@@ -141,6 +143,7 @@ Namespace SBSTools
                 End If
                 lJournal.Rows.Add(Now, lM.Groups(1).Value, ARoutine, ASql)
                 Save(lJournal)
+                StandInRoutines.Procedure(Me, lM.Groups(1).Value, StandInRoutines.Args(lSql.Substring(lM.Length)))
                 Return New DataTable(AResultName)
             End If
 
@@ -165,7 +168,8 @@ Namespace SBSTools
             lM = Regex.Match(lSql, "^select\s+(?:top\s+(?<top>\d+)\s+)?(?<cols>.+?)\s+from\s+(?:\w+\.\w*\.)?(?<table>\w+)\s*(?<args>\(.*?\))?\s*" &
                              "(?:where\b(?<where>.*?))?\s*(?:order\s+by\s+(?<order>.*))?$", Opt)
             If lM.Success Then
-                Dim lTable As DataTable = Table(lM.Groups("table").Value)
+                Dim lTable As DataTable = If(lM.Groups("args").Success, StandInRoutines.TableFunction(Me, lM.Groups("table").Value, StandInRoutines.Args(lM.Groups("args").Value)),
+                                             Table(lM.Groups("table").Value))
                 Dim lRows As DataRow() = lTable.Select(Unprefix(lM.Groups("where").Value, lTable.TableName), Unprefix(lM.Groups("order").Value, lTable.TableName))
                 If lM.Groups("top").Success Then lRows = lRows.Take(CInt(lM.Groups("top").Value)).ToArray
                 Dim lCount As Match = Regex.Match(lM.Groups("cols").Value.Trim, "^count\(\*\)\s+as\s+(\w+)$", Opt)
