@@ -45,7 +45,7 @@ Namespace SBSTools
         ''' <summary>
         ''' Compares a column with a value as text, so 4711 and "4711" are the same.
         ''' </summary>
-        Private Function Eq(ByVal ARow As DataRow, ByVal ACol As String, ByVal AValue As Object) As Boolean
+        Friend Function Eq(ByVal ARow As DataRow, ByVal ACol As String, ByVal AValue As Object) As Boolean
             Return Convert.ToString(ARow(ACol)) = Convert.ToString(AValue)
         End Function
 

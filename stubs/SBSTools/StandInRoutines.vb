@@ -110,10 +110,6 @@ Namespace SBSTools
             Return ARows.Reverse.OrderByDescending(Function(R) CDate(R(ACol)))
         End Function
 
-        Private Function Eq(ByVal ARow As DataRow, ByVal ACol As String, ByVal AValue As String) As Boolean
-            Return Convert.ToString(ARow(ACol)) = AValue
-        End Function
-
         Private Function Running(ByVal ARow As DataRow) As Boolean
             Return Eq(ARow, "TA51_Auf_Stat", "10") Or Eq(ARow, "TA51_Auf_Stat", "11")
         End Function
