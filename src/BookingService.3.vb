@@ -539,8 +539,7 @@ Partial Public Class BookingService
                 x_checkCardNo = False
         End Select
 
-        ' Rejects the "Z" and "I" numbers built by GetNr. A numeric string beyond Integer range
-        ' passes this check but makes CInt throw on the server branch.
+        ' Rejects the "Z" and "I" numbers built by GetNr.
         If Not IsNumeric(ANr) Then
             AdrT910 = Nothing
             Return RetVal
@@ -548,12 +547,12 @@ Partial Public Class BookingService
 
         If ATerminalServer = True Then
             If ACheckCardNo = False Then
-                RetVal = SBSTools.DataService.T910Read(CInt(ANr), AdrT910)
+                RetVal = SBSTools.DataService.T910Read(CLng(ANr), AdrT910)
 
             Else
                 ' The card number is mapped to a personnel number first. A result of 0 or less
                 ' means no mapping, and the result stays False.
-                a_pnr = SBSTools.DataService.T912GetPersNr(CInt(ANr))
+                a_pnr = SBSTools.DataService.T912GetPersNr(CLng(ANr))
                 If a_pnr > 0 Then
                     RetVal = SBSTools.DataService.T910Read(a_pnr, AdrT910)
                 End If

@@ -118,7 +118,7 @@ Partial Public Class BookingService
                                         ByRef ASA As String, _
                                         ByRef AktAction As Integer, _
                                         ByVal AppModScreen2 As Integer, _
-                                        ByVal ASerial As Boolean, _
+                                        ByRef ASerial As Boolean, _
                                         ByRef AActiveFkt1 As String, _
                                         ByRef AMsg As String, _
                                         ByRef AMsgFkt As String, _
@@ -585,7 +585,7 @@ Partial Public Class BookingService
             If DataService.T951BD1LastSa(CLng(kt100_Var.WorkRow("T910_Nr")), Now, kt100_Var.RowT951, CType(2, ktBuchung), Nothing) Then
                 ' The workplace of the last booking becomes the selected workplace, and its work
                 ' step row is loaded.
-                T905_NrSelected = kt100_Var.RowT951("T951_ArbIst")
+                T905_NrSelected = kt100_Var.RowT951("T951_ArbIst").ToString
                 kt001_T905_Read(SysVar.G_TerminalServer, T905_NrSelected, kt100_Var.WorkStepRow)
 
             End If

@@ -432,7 +432,7 @@ Partial Public Class BookingService
         End If
         If T951BD1LastSa(lPersNr, Now, ldrT951, ktBuchung.bgeht, Nothing) Then
 
-            drFABuch = PNR_TA_LastFARunGK(lPersNr, ldrT951("T951_ArbIst"))
+            drFABuch = PNR_TA_LastFARunGK(lPersNr, ldrT951("T951_ArbIst").ToString)
 
             If Not drFABuch Is Nothing Then
                 If drFABuch("AufStat") = "10" Or drFABuch("AufStat") = "11" Then
@@ -601,7 +601,7 @@ Partial Public Class BookingService
         If T951BD1LastSa(WorkRow("T910_Nr"), Now, lDrT951, ktBuchung.bsa, Nothing) Then
             If Not lDrT951 Is Nothing Then
                 '--- Letzte Buchung andere TerminalNr.
-                If lDrT951("T951_ArbIst") <> WorkStepRow("T905_Nr") Then
+                If lDrT951("T951_ArbIst").ToString <> WorkStepRow("T905_Nr") Then
                     If G_Log >= 11 Then
                         to001_Msg.MsgLog("kt001_Pruef_PNr - Auto Wechselbuchung! TA55:" + WorkStepRow("T905_Nr"), "TermLog", 0)
                     End If

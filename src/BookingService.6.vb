@@ -38,7 +38,7 @@ Partial Public Class BookingService
                         Case Else
                     End Select
 
-                Case "3", "4", "9"
+                Case "3", "9"
                     esg = "MSG0128" ' DocNo kann nicht gebucht werden.
                 Case "4"
                     esg = "MSG0170" 'Auftrag wurde im Zuschauermodus abgearbeitet!

@@ -173,7 +173,7 @@ Partial Public Class BookingService
                         REM Eingabe Menge
                         AInputMengeNew = 1
                         AFANewMe = 1
-                        If AFANewMeGes + AddMe >= drta06buchnew("TA06_Soll_Me") Then
+                        If AFANewMeGes + AFANewMe >= drta06buchnew("TA06_Soll_Me") Then
                             AFANewStatus = "30"
                         Else
                             AFANewStatus = "10"

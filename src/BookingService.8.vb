@@ -294,7 +294,7 @@ Partial Public Class BookingService
             ' Hat letzte Buchung zu einem MA kein (T905_AO <> 1,"J") Fehler #6027687
             If SBSTools.DataService.T951BD1LastSa(LPersNr, Now, LdrT951Last, SBSTools.ktBuchung.AO, Nothing) Then
                 AKstLast = LdrT951Last("T951_KST")
-                AT905Last = LdrT951Last("T951_ArbIst")
+                AT905Last = LdrT951Last("T951_ArbIst").ToString
                 ATA29Last = LdrT951Last("T951_Taetigkeit")
             End If
             kt100_Var.RowT951 = LdrT951Last
@@ -309,7 +309,6 @@ Partial Public Class BookingService
         If ATA29Last.Length > 0 Then
             ATA29Last = ATA29Last
         End If
-        AKstLast = LKstStamm
         If LdrT951Last IsNot Nothing Then
             ' Only a last record type of "K" can clear the error. Any other type leaves MSG0065.
             If ASALast = "K" Then
@@ -376,7 +375,7 @@ Partial Public Class BookingService
     Private Shared Function T957_Read(ByVal APersNr As String) As String
         T957_Read = ""
         If Not IsNumeric(APersNr) Then
-            Return False
+            Return ""
         End If
         If G_NetworkExist Then
             ' Up to 9 digits always fits the Integer that CInt produces (maximum 2,147,483,647).
@@ -615,12 +614,13 @@ Partial Public Class BookingService
                 Dim LFile As FileStream = to001_GetFile("S993.xml", Gs_DATAPATH, False)
                 If LFile IsNot Nothing Then
                     LFile.Close()
-                    ' A read error is swallowed. ScreenTable then stays Nothing, the result is
+                    ' A read error is logged. ScreenTable then stays Nothing, the result is
                     ' False, and the file is tried again on the next call.
                     Try
                         LdsTmp.ReadXml(LFile.Name)
                         kt100_Var.ScreenTable = LdsTmp.Tables("S993_TerminalGroups")
                     Catch ex As Exception  '15.12.2014
+                        MsgLog("S993_Check S993.xml Error " & ex.Message, "TermLog", 0)
                     End Try
 
                 End If

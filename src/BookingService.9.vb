@@ -35,7 +35,7 @@ Partial Public Class BookingService
         Dim dr_t940p As DataRow = Nothing
         Dim lTagId As String = ""
         Dim xTimeModel As TimeModel = Nothing
-        Dim laz_sk As String = ""
+        Dim laz_sk As String = "0"
 
         ' Eine Satz aus der T951 letzter Satz lesen.
         If DataService.T951BD1LastSa(CLng(Adr_t910.Item("T910_Nr")), Now, dr_t951, ktBuchung.Auftragszeit, Nothing) Then
@@ -253,8 +253,8 @@ Partial Public Class BookingService
         lsql = "exec ksmaster.dbo.kspr_UA11Insert '" & G_Comp.Nr & "'"
         lsql &= ",'" & Replace(ATA11Ort, "'", "''") & "'"
         lsql &= ",'" & Replace(ATA11Nr, "'", "''") & "'"
-        ' The timestamp is turned into text using the current culture's date format.
-        lsql &= ",'" & ATS & "'"
+        ' The timestamp is turned into text as the terminal writes dates.
+        lsql &= ",'" & GetDate(3, ATS, G_SepDate, G_SepTime, True) & "'"
         ' A decimal comma becomes a point so the quantity is a valid SQL number, e.g. 12,5
         ' becomes 12.5.
         lsql &= "," & Replace(AMenge.ToString, ",", ".")
