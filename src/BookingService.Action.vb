@@ -155,24 +155,24 @@ Partial Public Class BookingService
                     ' ASA is only derived when it arrives empty, so a status passed in by the
                     ' caller is kept. ASA must not be Nothing here.
                     If SysVar.DBCon.State = ConnectionState.Open And ASA.Length = 0 Then
-                        ASA = GetSA(kt100_Var.WorkRow, ASA)
+                        ASA = GetSA(kt100_Var.PersonRow, ASA)
 
                         ' These rules run in order and each may overwrite the status from GetSA.
-                        ' For example, drta05 set, no drta06 and a work step row present gives
+                        ' For example, drta05 set, no drta06 and a workplace row present gives
                         ' "A".
-                        If Not kt100_Var.drta05 Is Nothing And kt100_Var.drta06 Is Nothing And Not kt100_Var.WorkStepRow Is Nothing Then
+                        If Not kt100_Var.drta05 Is Nothing And kt100_Var.drta06 Is Nothing And Not kt100_Var.WorkplaceRow Is Nothing Then
                             ASA = "A"
                         End If
-                        If kt100_Var.drta05 Is Nothing And kt100_Var.drta06 Is Nothing And (Not kt100_Var.WorkStepRow Is Nothing Or Not kt100_Var.JobRow Is Nothing) Then
+                        If kt100_Var.drta05 Is Nothing And kt100_Var.drta06 Is Nothing And (Not kt100_Var.WorkplaceRow Is Nothing Or Not kt100_Var.CostCentreRow Is Nothing) Then
                             ASA = "A"
                         End If
                         If Not kt100_Var.drta06 Is Nothing And ASA = "G" Then
                             ASA = "A"
                         End If
                         ' This rule runs last, so a work step booking (drta06 set) without a
-                        ' loaded work step row always ends with an empty ASA, even after the "G"
+                        ' loaded workplace row always ends with an empty ASA, even after the "G"
                         ' to "A" change above.
-                        If Not kt100_Var.drta06 Is Nothing And kt100_Var.WorkStepRow Is Nothing Then
+                        If Not kt100_Var.drta06 Is Nothing And kt100_Var.WorkplaceRow Is Nothing Then
                             ASA = ""
                         End If
 
@@ -195,9 +195,9 @@ Partial Public Class BookingService
         ' person gets MSG0162, and a missing row gets MSG0067, or MSG0067C when card numbers are
         ' scanned.
         HandleKgFunction = True
-        If Not kt100_Var.WorkRow Is Nothing Then
-            lv_INNr = CLng(kt100_Var.WorkRow("T910_Nr"))
-            If kt100_Var.WorkRow("T910_Aktiv") <> 1 Then
+        If Not kt100_Var.PersonRow Is Nothing Then
+            lv_INNr = CLng(kt100_Var.PersonRow("T910_Nr"))
+            If kt100_Var.PersonRow("T910_Aktiv") <> 1 Then
                 AMsg = "MSG0162"
                 HandleKgFunction = False
             End If
@@ -324,16 +324,16 @@ Partial Public Class BookingService
                 ' value stays in use.
                 If SysVar.G_Log >= 11 Then
                     kt100_Var.JobId = DateFormatter.GetDate(20, Now, SysVar.G_SepDate, SysVar.G_SepTime, True)
-                    S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "Pruef_PNr_Buch", T905_NrSelected, kt100_Var.WorkRow, kt100_Var.drta05, kt100_Var.drta06)
+                    S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "Pruef_PNr_Buch", T905_NrSelected, kt100_Var.PersonRow, kt100_Var.drta05, kt100_Var.drta06)
                 End If
                 If SysVar.G_Log >= 11 Then
                     to001_Msg.MsgLog("kt001_Pruef_PNr - S993_Check Start:" & lv_INNr.ToString, "TermLog", 0)
                 End If
                 ' A failed S993_Check turns the booking into ktacNextPNr, puts the person's name
                 ' into _Msg1 and makes the result False.
-                If Not S993_Check(SysVar.G_TerminalServer, kt100_Var.WorkRow) Then
+                If Not S993_Check(SysVar.G_TerminalServer, kt100_Var.PersonRow) Then
                     AktAction = kt100_Var.ktAction.ktacNextPNr
-                    AppContext.GCLV_Msg.Put(kt100_Var.WorkRow("T910_Name") + ", " + kt100_Var.WorkRow("T910_Vorname"), "_Msg1")
+                    AppContext.GCLV_Msg.Put(kt100_Var.PersonRow("T910_Name") + ", " + kt100_Var.PersonRow("T910_Vorname"), "_Msg1")
                     AMsg = "MSG0085"
                     HandleKgFunction = False
                 End If
@@ -389,7 +389,7 @@ Partial Public Class BookingService
             to001_Msg.MsgLog("Start Timer PruefPnr_TA05 carFkt - TSFktPers", "TermLog", 0)
         End If
         If SysVar.G_Log = 11 Then
-            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "PruefPnr_TA05", "FANr:" & AFANr & "Platz: " & AT905Nr, kt100_Var.WorkRow)
+            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "PruefPnr_TA05", "FANr:" & AFANr & "Platz: " & AT905Nr, kt100_Var.PersonRow)
         End If
 
         ' TA05 is looked up first, and TA06 only when no TA05 row is found. On both found paths
@@ -477,7 +477,7 @@ Partial Public Class BookingService
 
 
         If SysVar.G_Log = 11 Then
-            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "PruefPnr_TA05", "Ende", kt100_Var.WorkRow)
+            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "PruefPnr_TA05", "Ende", kt100_Var.PersonRow)
         End If
 
     End Function
@@ -518,7 +518,7 @@ Partial Public Class BookingService
 
                         lv_dr = lv_dtRes.Rows(i)
 
-                        If T910Read(SysVar.G_TerminalServer, False, lv_dr("T951_PersNr"), kt100_Var.WorkTable, kt100_Var.WorkRow) Then
+                        If T910Read(SysVar.G_TerminalServer, False, lv_dr("T951_PersNr"), kt100_Var.PersonTable, kt100_Var.PersonRow) Then
 
                             lv_ret = CheckKommt(lv_Name, lv_Vorname, lv_Name, lv_Msg1, lv_Msg2, lv_Info1, lv_Info2)
                             If lv_ret.Length = 0 Then
@@ -562,8 +562,8 @@ Partial Public Class BookingService
         Dim lv_TA06Key As String = ""
         Dim lv_INNr As Long
 
-        If Not kt100_Var.WorkRow Is Nothing Then
-            lv_INNr = CLng(kt100_Var.WorkRow("T910_Nr"))
+        If Not kt100_Var.PersonRow Is Nothing Then
+            lv_INNr = CLng(kt100_Var.PersonRow("T910_Nr"))
         End If
 
         ' AFA and _Msg2 are reset on every call, so no result from a previous booking remains.
@@ -571,7 +571,7 @@ Partial Public Class BookingService
         AppContext.GCLV_Msg.Put("", "_Msg2")
 
         If SysVar.G_Log = 11 Then
-            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "BuAkt_Buchung", T905_NrSelected, kt100_Var.WorkRow, kt100_Var.drta05, kt100_Var.drta06)
+            S995Log(kt100_Var.JobId, SysVar.G_TerminalName, "BuAkt_Buchung", T905_NrSelected, kt100_Var.PersonRow, kt100_Var.drta05, kt100_Var.drta06)
         End If
         If SysVar.G_Log >= 11 Then
             to001_Msg.MsgLog("kt001_Pruef_PNr - Aktion Buchung:" & lv_INNr.ToString, "TermLog", 0)
@@ -582,11 +582,11 @@ Partial Public Class BookingService
             'Action buchen mit drtA05 oder drTA06
 
             '*** lesen der aktuellen SA und Auftrag
-            If DataService.T951BD1LastSa(CLng(kt100_Var.WorkRow("T910_Nr")), Now, kt100_Var.RowT951, CType(2, ktBuchung), Nothing) Then
-                ' The workplace of the last booking becomes the selected workplace, and its work
-                ' step row is loaded.
+            If DataService.T951BD1LastSa(CLng(kt100_Var.PersonRow("T910_Nr")), Now, kt100_Var.RowT951, CType(2, ktBuchung), Nothing) Then
+                ' The workplace of the last booking becomes the selected workplace, and its
+                ' workplace row is loaded.
                 T905_NrSelected = kt100_Var.RowT951("T951_ArbIst").ToString
-                kt001_T905_Read(SysVar.G_TerminalServer, T905_NrSelected, kt100_Var.WorkStepRow)
+                kt001_T905_Read(SysVar.G_TerminalServer, T905_NrSelected, kt100_Var.WorkplaceRow)
 
             End If
 
@@ -596,21 +596,21 @@ Partial Public Class BookingService
                 to001_Msg.MsgLog("kt001_Pruef_PNr - Action else:" & lv_INNr.ToString, "TermLog", 0)
             End If
 
-            If Not kt100_Var.JobRow Is Nothing And Not kt100_Var.WorkStepRow Is Nothing Then
-                lv_TA06Key = kt100_Var.JobRow("T904_Nr")
+            If Not kt100_Var.CostCentreRow Is Nothing And Not kt100_Var.WorkplaceRow Is Nothing Then
+                lv_TA06Key = kt100_Var.CostCentreRow("T904_Nr")
 
             Else
-                ' Without a network the cost centre is not looked up and JobRow keeps its value.
-                ' With a network, JobRow is loaded from the work step's T905_KstNr only when it is
-                ' missing.
+                ' Without a network the cost centre is not looked up and CostCentreRow keeps its
+                ' value. With a network, CostCentreRow is loaded from the workplace row's
+                ' T905_KstNr only when it is missing.
                 If SysVar.G_NetworkExist Then
-                    If Not kt100_Var.JobRow Is Nothing Or Not kt100_Var.WorkStepRow Is Nothing Then
-                        If Not kt100_Var.WorkStepRow Is Nothing Then
-                            If kt100_Var.JobRow Is Nothing Then
-                                kt100_Var.JobRow = DataService.T904Get(kt100_Var.WorkStepRow("T905_KstNr"))
-                                If Not kt100_Var.JobRow Is Nothing Then
+                    If Not kt100_Var.CostCentreRow Is Nothing Or Not kt100_Var.WorkplaceRow Is Nothing Then
+                        If Not kt100_Var.WorkplaceRow Is Nothing Then
+                            If kt100_Var.CostCentreRow Is Nothing Then
+                                kt100_Var.CostCentreRow = DataService.T904Get(kt100_Var.WorkplaceRow("T905_KstNr"))
+                                If Not kt100_Var.CostCentreRow Is Nothing Then
 
-                                    lv_TA06Key = kt100_Var.JobRow("T904_Nr")
+                                    lv_TA06Key = kt100_Var.CostCentreRow("T904_Nr")
                                 End If
 
                             End If

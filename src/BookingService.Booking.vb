@@ -28,8 +28,8 @@ Partial Public Class BookingService
         Dim ltest As Boolean = False
         Dim lMessage As String
         Dim lPersNr As Int64
-        If Not WorkRow Is Nothing Then
-            lPersNr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersNr = PersonRow("T910_Nr")
         End If
         ' AKstK is read from the worker only when a network exists; offline it stays 0, so the
         ' last-booking workplace rule never applies.
@@ -44,7 +44,7 @@ Partial Public Class BookingService
 
         '---------------------------------------
         If G_Log = 11 Then
-            S995Log(JobId, G_TerminalName, "PNR_Buch", "PersNr:" + lPersNr.ToString, WorkRow, Nothing, Nothing)
+            S995Log(JobId, G_TerminalName, "PNR_Buch", "PersNr:" + lPersNr.ToString, PersonRow, Nothing, Nothing)
         End If
         '---------------------------------------
         '20.04.16 NEU: immer Buchen mit der Tagid (change date if necessary)
@@ -60,8 +60,8 @@ Partial Public Class BookingService
             '---Tagid bestimmen
             Dim lconfAbwesenheit As String
             lconfAbwesenheit = "0"
-            If Not WorkRow("T910_KstK") Is DBNull.Value Then
-                lconfAbwesenheit = WorkRow("T910_KstK")
+            If Not PersonRow("T910_KstK") Is DBNull.Value Then
+                lconfAbwesenheit = PersonRow("T910_KstK")
             End If
             AKstK = 0
             If IsNumeric(lconfAbwesenheit) Then
@@ -119,10 +119,10 @@ Partial Public Class BookingService
 
         If ASa = "K" Then
             '-----------------------------------------------
-            lt905nr = WorkRow("T910_KST")
+            lt905nr = PersonRow("T910_KST")
             ' Workplace priority, lowest to highest: worker master, last booking (AKstK 1),
             ' terminal (AKstK 3), AT905Nr passed in.
-            APlatz = WorkRow("T910_Platz")
+            APlatz = PersonRow("T910_Platz")
             '---------------------------------------
             If AKstK = 1 Then
                 '---Kostenstelle aus der letzen Buchung !!
@@ -176,8 +176,8 @@ Partial Public Class BookingService
         Dim lret As String = ""
         Dim lPersNr As Int64
 
-        If Not WorkRow Is Nothing Then
-            lPersNr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersNr = PersonRow("T910_Nr")
         End If
 
         '---------------------------------
@@ -205,8 +205,8 @@ Partial Public Class BookingService
         Dim lSybDaTime As Date = Now
         Dim lPersNr As Int64
 
-        If Not WorkRow Is Nothing Then
-            lPersNr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersNr = PersonRow("T910_Nr")
         End If
 
         '----------------------------------
@@ -240,7 +240,7 @@ Partial Public Class BookingService
                         If G_Log = 11 Then
                             S995Log(JobId, G_TerminalName, "kt001_T951_WriteKGP T910_Read", lPersNr.ToString, Nothing, Nothing, Nothing)
                         End If
-                        If T910Read(G_TerminalServer, False, lPersNr, WorkTable, lDrT910) Then
+                        If T910Read(G_TerminalServer, False, lPersNr, PersonTable, lDrT910) Then
                             lZeitart = TA25Get(lDrT905("T905_TA25Kn"), lDrT910("T910_Entlohnung"))
                         End If
                     End If
@@ -308,7 +308,7 @@ Partial Public Class BookingService
             to001_Msg.MsgLog("kt001_Pruef_PNr - Speicher bereinigen:" + AScanValue, "TermLog", 0)
         End If
         If G_Log = 11 Then
-            S995Log(JobId, G_TerminalName, "Pruef_PNr_ClearMem", AActiveFkt1 + " " + AktAction.ToString + " " + T905_NrSelected, WorkRow, Nothing, Nothing)
+            S995Log(JobId, G_TerminalName, "Pruef_PNr_ClearMem", AActiveFkt1 + " " + AktAction.ToString + " " + T905_NrSelected, PersonRow, Nothing, Nothing)
         End If
         Select Case AktAction
             Case 0, 1, 8, 9
@@ -317,11 +317,11 @@ Partial Public Class BookingService
                 If ADlgPos > 0 Then
                     '-----------------------------
                     If ASA = "K" And G_NetworkExist Then
-                        lLastGK = T951CheckLastDay(WorkRow("T910_Nr"))
+                        lLastGK = T951CheckLastDay(PersonRow("T910_Nr"))
                     End If
                     '--- 20.05.2013 sa"Z%"
                     If Mid(ASA, 1, 1) = "Z" And G_NetworkExist Then
-                        lLastBuchung = T939CheckLastBook(WorkRow("T910_Nr"))
+                        lLastBuchung = T939CheckLastBook(PersonRow("T910_Nr"))
                         ' A result longer than two characters is treated as a message key, shown
                         ' next to the person, and the booking type is blanked so no type text is
                         ' shown. A shorter result is appended to the booking type.
@@ -348,10 +348,10 @@ Partial Public Class BookingService
                         If lSa <> "G" Then
                             '---------------------------------------
                             '--- 28.10.12 der Namen von Arbeitsplatz
-                            WorkStepRow = T905Terminal(AT905Nr, Nothing, Nothing)
+                            WorkplaceRow = T905Terminal(AT905Nr, Nothing, Nothing)
                             Call GCLV_Msg.Put(AT905Nr, "_Msg2")
-                            If Not WorkStepRow Is Nothing Then
-                                Call GCLV_Msg.Put(WorkStepRow("T905_Bez").ToString, "_Msg3")
+                            If Not WorkplaceRow Is Nothing Then
+                                Call GCLV_Msg.Put(WorkplaceRow("T905_Bez").ToString, "_Msg3")
                             End If
                             lLastBuchung = GetText(Gs_LANG, "MSGSYS", "MSG0175", XmlConfigS903, Nothing, "")
                             '---------------------------------------
@@ -360,15 +360,15 @@ Partial Public Class BookingService
                     End If
                     lLastBuchung = ParseVar(lLastBuchung, GCL_Vars)
 
-                    ' The message is built here, before WorkRow is cleared further down; moving
+                    ' The message is built here, before PersonRow is cleared further down; moving
                     ' the clearing above this line would make these reads fail.
-                    AMsgBuch = WorkRow("T910_Name") + ", " + WorkRow("T910_Vorname") + " " + lSa + " " + lLastBuchung
+                    AMsgBuch = PersonRow("T910_Name") + ", " + PersonRow("T910_Vorname") + " " + lSa + " " + lLastBuchung
                     AMsgZeit = GetDate(16, Now, G_SepDate, G_SepTime, True)
                     ' AMsgPers is only reloaded when neither order row is set; otherwise the
                     ' caller's text is kept and the message-key text is appended to it.
                     If drta05 Is Nothing And drta06 Is Nothing Then
-                        If Not WorkRow Is Nothing Then
-                            AMsgPers = T957_Read(WorkRow("T910_Nr"))
+                        If Not PersonRow Is Nothing Then
+                            AMsgPers = T957_Read(PersonRow("T910_Nr"))
                         End If
                     End If
                     If lLastGK.Length > 0 Then
@@ -378,9 +378,9 @@ Partial Public Class BookingService
                     '---------------------------------
                     drta05 = Nothing
                     drta06 = Nothing
-                    WorkStepRow = Nothing
-                    JobRow = Nothing
-                    WorkRow = Nothing
+                    WorkplaceRow = Nothing
+                    CostCentreRow = Nothing
+                    PersonRow = Nothing
                     AActiveFkt1 = ""
                     PNR_Buch4Clear = True
                 End If
@@ -390,8 +390,8 @@ Partial Public Class BookingService
             Case 10
                 AMsgFkt = ""
                 If AGKEnd = True Then
-                    ' WorkRow must be set when AGKEnd is True.
-                    AMsgBuch = WorkRow("T910_Name") + ", " + WorkRow("T910_Vorname") + " GK-Auftrag beendet "
+                    ' PersonRow must be set when AGKEnd is True.
+                    AMsgBuch = PersonRow("T910_Name") + ", " + PersonRow("T910_Vorname") + " GK-Auftrag beendet "
                     AMsgZeit = GetDate(16, Now, G_SepDate, G_SepTime, True)
                 End If
                 PNR_Buch4Clear = True
@@ -403,7 +403,7 @@ Partial Public Class BookingService
             to001_Msg.MsgLog("kt001_Pruef_PNr - End:" + AScanValue, "TermLog", 0)
         End If
         If G_Log >= 11 Then
-            S995Log(JobId, G_TerminalName, "Pruef_PNr_End", T905_NrSelected, WorkRow, Nothing, Nothing)
+            S995Log(JobId, G_TerminalName, "Pruef_PNr_End", T905_NrSelected, PersonRow, Nothing, Nothing)
         End If
 
     End Function
@@ -422,8 +422,8 @@ Partial Public Class BookingService
         drFABuch = Nothing
 
         Dim lPersNr As Int64
-        If Not WorkRow Is Nothing Then
-            lPersNr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersNr = PersonRow("T910_Nr")
         End If
 
         '---Letzte Buchung ueberpruefen falls diese Auftrag ist ist dieser zu beenden!
@@ -458,11 +458,11 @@ Partial Public Class BookingService
         Dim lDatum As String
         Dim lPersnr As Int64
         Dim lt905nr As String = ""
-        If Not WorkRow Is Nothing Then
-            lPersnr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersnr = PersonRow("T910_Nr")
         End If
-        If Not WorkStepRow Is Nothing Then
-            lt905nr = WorkStepRow("T905_Nr")
+        If Not WorkplaceRow Is Nothing Then
+            lt905nr = WorkplaceRow("T905_Nr")
         End If
         lDatum = GetDate(3, Now, G_SepDate, G_SepTime, True)
 
@@ -489,11 +489,11 @@ Partial Public Class BookingService
         Dim lsql As String = ""
         Dim lPersnr As Int64
         Dim lt905nr As String = ""
-        If Not WorkRow Is Nothing Then
-            lPersnr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersnr = PersonRow("T910_Nr")
         End If
-        If Not WorkStepRow Is Nothing Then
-            lt905nr = WorkStepRow("T905_Nr")
+        If Not WorkplaceRow Is Nothing Then
+            lt905nr = WorkplaceRow("T905_Nr")
         End If
         lsql = "Select * from ksmaster.dbo.kstf_TA51FAGKEND("
         lsql += "'" + Replace(G_Comp.Nr, "'", "''") + "'"
@@ -537,8 +537,8 @@ Partial Public Class BookingService
         Dim lDatum As String
         Dim lPersnr As Int64
 
-        If Not WorkRow Is Nothing Then
-            lPersnr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            lPersnr = PersonRow("T910_Nr")
         End If
 
         lDatum = GetDate(3, Now, G_SepDate, G_SepTime, True)
@@ -547,9 +547,9 @@ Partial Public Class BookingService
         lCMD += " '" + Replace(G_Comp.Nr, "'", "''") + "'"
         lCMD += ",'" + lDatum + "'"
         lCMD += "," + lPersnr.ToString
-        ' WorkStepRow must be set here; concatenating with "" turns a DBNull workplace into an
+        ' WorkplaceRow must be set here; concatenating with "" turns a DBNull workplace into an
         ' empty string.
-        lCMD += ",'" + Replace("" & WorkStepRow("T905_Nr"), "'", "''") + "'"
+        lCMD += ",'" + Replace("" & WorkplaceRow("T905_Nr"), "'", "''") + "'"
         lCMD += ",'" + Replace(Gs_User, "'", "''") + "'"
         lCMD += ",'" + Replace(G_HostName, "'", "''") + "'"
         SQLDirect(lCMD, "", Nothing, "", False)
@@ -593,19 +593,19 @@ Partial Public Class BookingService
     ''' <summary>
     ''' When the last booking of the day was on another workplace, writes an attendance booking on
     ''' that booking's day with this terminal's cost centre and workplace. Always returns an empty
-    ''' string; WorkRow and WorkStepRow must be set.
+    ''' string; PersonRow and WorkplaceRow must be set.
     ''' </summary>
     Public Shared Function ChangeBookingIfDifferentTerminal(ATA29Nr As String) As String
         ChangeBookingIfDifferentTerminal = ""
         Dim lDrT951 As DataRow = Nothing
-        If T951BD1LastSa(WorkRow("T910_Nr"), Now, lDrT951, ktBuchung.bsa, Nothing) Then
+        If T951BD1LastSa(PersonRow("T910_Nr"), Now, lDrT951, ktBuchung.bsa, Nothing) Then
             If Not lDrT951 Is Nothing Then
                 '--- Letzte Buchung andere TerminalNr.
-                If lDrT951("T951_ArbIst").ToString <> WorkStepRow("T905_Nr") Then
+                If lDrT951("T951_ArbIst").ToString <> WorkplaceRow("T905_Nr") Then
                     If G_Log >= 11 Then
-                        to001_Msg.MsgLog("kt001_Pruef_PNr - Auto Wechselbuchung! TA55:" + WorkStepRow("T905_Nr"), "TermLog", 0)
+                        to001_Msg.MsgLog("kt001_Pruef_PNr - Auto Wechselbuchung! TA55:" + WorkplaceRow("T905_Nr"), "TermLog", 0)
                     End If
-                    Call PNR_Buch3(lDrT951("T951_TagId"), "A", WorkStepRow("T905_KstNr"), WorkStepRow("T905_Nr"), ATA29Nr, "", 0)
+                    Call PNR_Buch3(lDrT951("T951_TagId"), "A", WorkplaceRow("T905_KstNr"), WorkplaceRow("T905_Nr"), ATA29Nr, "", 0)
                 End If
             End If
         End If

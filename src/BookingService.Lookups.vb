@@ -387,11 +387,11 @@ Partial Public Class BookingService
         End If
     End Function
     ''' <summary>
-    ''' The found row goes to kt100_Var.WorkStepRow. In local mode, a number that is not found
+    ''' The found row goes to kt100_Var.WorkplaceRow. In local mode, a number that is not found
     ''' leaves it unchanged.
     ''' </summary>
     Public Shared Sub T905Read(ByVal AT905Nr As String)
-        kt001_T905_Read(G_TerminalServer, AT905Nr, kt100_Var.WorkStepRow)
+        kt001_T905_Read(G_TerminalServer, AT905Nr, kt100_Var.WorkplaceRow)
     End Sub
     Private Shared Function kt001_T905_Read(ByVal ATerminalServer As Boolean, ByVal AT905_Nr As String,
                                      ByRef Adr_T905 As DataRow) As Boolean
@@ -399,9 +399,9 @@ Partial Public Class BookingService
         Dim LdrT905 As DataRow = Nothing
         Dim LiT905 As Integer
         If Not ATerminalServer Then
-            ' T905.xml is read only once and cached in WorkStepTable, so later changes to the file
+            ' T905.xml is read only once and cached in WorkplaceTable, so later changes to the file
             ' are not seen until the cache is cleared.
-            If kt100_Var.WorkStepTable Is Nothing Then
+            If kt100_Var.WorkplaceTable Is Nothing Then
                 Dim LdsTmp As DataSet = New DataSet
                 Dim LFile As FileStream = to001_GetFile("T905.xml", Gs_DATAPATH, False)
                 If LFile IsNot Nothing Then
@@ -409,13 +409,13 @@ Partial Public Class BookingService
                     ' from to001_GetFile stays open.
                     LFile.Close()
                     LdsTmp.ReadXml(LFile.Name)
-                    kt100_Var.WorkStepTable = LdsTmp.Tables("T905_ArbMasch")
+                    kt100_Var.WorkplaceTable = LdsTmp.Tables("T905_ArbMasch")
                 End If
             End If
-            If kt100_Var.WorkStepTable IsNot Nothing Then
+            If kt100_Var.WorkplaceTable IsNot Nothing Then
                 ' Linear search in which the first matching row wins.
-                For LiT905 = 0 To kt100_Var.WorkStepTable.Rows.Count - 1
-                    LdrT905 = kt100_Var.WorkStepTable.Rows(LiT905)
+                For LiT905 = 0 To kt100_Var.WorkplaceTable.Rows.Count - 1
+                    LdrT905 = kt100_Var.WorkplaceTable.Rows(LiT905)
                     If LdrT905("T905_Nr") = AT905_Nr Then
                         '12.12.2014. gefunden
                         Adr_T905 = LdrT905
@@ -454,8 +454,8 @@ Partial Public Class BookingService
                     kt100_Var.drta05 = CreateTA05TA06(AFANr, "")
                 End If
             Case Else
-                If kt100_Var.WorkStepRow IsNot Nothing Then
-                    If kt100_Var.WorkStepRow("T905_CreateFA") = 1 Then
+                If kt100_Var.WorkplaceRow IsNot Nothing Then
+                    If kt100_Var.WorkplaceRow("T905_CreateFA") = 1 Then
                         kt100_Var.drta05 = CreateTA05TA06(AFANr, "")
                     End If
                 End If
@@ -609,25 +609,25 @@ Partial Public Class BookingService
         Dim LdrS993 As DataRow = Nothing
         Dim iS993 As Integer
         If Not ATerminalServer Then
-            If kt100_Var.ScreenTable Is Nothing Then
+            If kt100_Var.TerminalGroupTable Is Nothing Then
                 Dim LdsTmp As DataSet = New DataSet
                 Dim LFile As FileStream = to001_GetFile("S993.xml", Gs_DATAPATH, False)
                 If LFile IsNot Nothing Then
                     LFile.Close()
-                    ' A read error is logged. ScreenTable then stays Nothing, the result is
+                    ' A read error is logged. TerminalGroupTable then stays Nothing, the result is
                     ' False, and the file is tried again on the next call.
                     Try
                         LdsTmp.ReadXml(LFile.Name)
-                        kt100_Var.ScreenTable = LdsTmp.Tables("S993_TerminalGroups")
+                        kt100_Var.TerminalGroupTable = LdsTmp.Tables("S993_TerminalGroups")
                     Catch ex As Exception  '15.12.2014
                         MsgLog("S993_Check S993.xml Error " & ex.Message, "TermLog", 0)
                     End Try
 
                 End If
             End If
-            If kt100_Var.ScreenTable IsNot Nothing Then
-                For iS993 = 0 To kt100_Var.ScreenTable.Rows.Count - 1
-                    LdrS993 = kt100_Var.ScreenTable.Rows(iS993)
+            If kt100_Var.TerminalGroupTable IsNot Nothing Then
+                For iS993 = 0 To kt100_Var.TerminalGroupTable.Rows.Count - 1
+                    LdrS993 = kt100_Var.TerminalGroupTable.Rows(iS993)
                     ' Both the group number and the terminal must match the same row.
                     If LdrS993("S993_Nr") = Adr_T910("T910_TerminalGrp") Then
                         If LdrS993("S993_Terminal") = TerminalNr Then

@@ -178,11 +178,11 @@ Partial Public Class BookingService
         Dim bmScantyp As ktScanTyp
         Dim tmpNr As String = ""
 
-        ' A table that T910Read loads ends up in this local only; WorkTable itself is not
+        ' A table that T910Read loads ends up in this local only; PersonTable itself is not
         ' reassigned.
-        Dim Testdt910 As DataTable = WorkTable
+        Dim Testdt910 As DataTable = PersonTable
         ' Cleared first so a failed lookup cannot leave the previous employee's row behind.
-        WorkRow = Nothing
+        PersonRow = Nothing
 
         If G_Log >= 11 Then S995Log(JobId, G_TerminalName, "Pruef_PNr", ANR, Nothing, Nothing, Nothing)
 
@@ -219,14 +219,14 @@ Partial Public Class BookingService
 
         If Mid(ASA, 1, 1) = "Z" Then bmSa = tmpSA Else bmSa = clv_FktParams.GetValue("Satzart")   'Sa immer Satzart aus den Terminal-Parametern
 
-        If Not JobRow Is Nothing Then
-            tmpT910_Nr = JobRow("T904_Nr")
+        If Not CostCentreRow Is Nothing Then
+            tmpT910_Nr = CostCentreRow("T904_Nr")
         Else
             tmpT910_Nr = ""
         End If
 
-        If Not WorkStepRow Is Nothing Then
-            tmpT905_Nr = WorkStepRow("T905_Nr")
+        If Not WorkplaceRow Is Nothing Then
+            tmpT905_Nr = WorkplaceRow("T905_Nr")
         Else
             tmpT905_Nr = ""
         End If
@@ -246,7 +246,7 @@ Partial Public Class BookingService
         bmScantyp = GetScannerTyp(clv_TrmParams)
 
 
-        ' For WELNONIX a "$G" prefix returns True before any employee lookup. WorkRow stays
+        ' For WELNONIX a "$G" prefix returns True before any employee lookup. PersonRow stays
         ' Nothing and the function from GetNr is kept.
         Select Case G_KUNDENKN.ToUpper
             Case "WELNONIX"
@@ -258,7 +258,7 @@ Partial Public Class BookingService
 
         ' On a hit the function is reset to 0. On a miss the result is still True unless the
         ' function is 6.
-        If T910Read(G_TerminalServer, G_ScanCardNo, bmFunktion, Testdt910, WorkRow) Then
+        If T910Read(G_TerminalServer, G_ScanCardNo, bmFunktion, Testdt910, PersonRow) Then
             RetVal = True
 
             ABuFunction = 0
@@ -270,7 +270,7 @@ Partial Public Class BookingService
             RetVal = False
             If ABuFunction <> 6 Then RetVal = True
 
-            WorkRow = Nothing
+            PersonRow = Nothing
             If G_Log >= 11 Then to001_Msg.MsgLog("kt001_Pruef_PNr - T910Read gefunden ScanCard:" & G_ScanCardNo.ToString & " Nr:" & bmFunktion, "TermLog", 0)
 
         End If
@@ -651,7 +651,7 @@ Partial Public Class BookingService
     End Function
 
     Public Shared Function T910Load(ByVal ANr As String) As Boolean
-        Return T910Read(G_TerminalServer, G_ScanCardNo, ANr, WorkTable, WorkRow)
+        Return T910Read(G_TerminalServer, G_ScanCardNo, ANr, PersonTable, PersonRow)
     End Function
 
     Public Shared Sub S995Log(ByVal AJobId As String, ByVal ATerminal As String, ByVal ATrace As String, ByVal APlatz As String,

@@ -29,11 +29,11 @@ Partial Public Class BookingService
         AFAMeGut = 0
         AFANewMeGes = 0
 
-        If Not WorkRow Is Nothing Then
-            T910_Nr = WorkRow("T910_Nr")
+        If Not PersonRow Is Nothing Then
+            T910_Nr = PersonRow("T910_Nr")
         End If
-        If Not WorkStepRow Is Nothing Then
-            rueckverfahren = WorkStepRow("T905_Nr")
+        If Not WorkplaceRow Is Nothing Then
+            rueckverfahren = WorkplaceRow("T905_Nr")
         End If
 
         If SBSTools.G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7",

@@ -76,18 +76,18 @@ Partial Public Class BookingService
     End Property
     Public Shared Property TerminalRow As DataRow
         Get
-            Return kt100_Var.WorkRow
+            Return kt100_Var.PersonRow
         End Get
         Set(value As DataRow)
-            kt100_Var.WorkRow = value
+            kt100_Var.PersonRow = value
         End Set
     End Property
     Public Shared Property T905Row As DataRow
         Get
-            Return kt100_Var.WorkStepRow
+            Return kt100_Var.WorkplaceRow
         End Get
         Set(value As DataRow)
-            kt100_Var.WorkStepRow = value
+            kt100_Var.WorkplaceRow = value
         End Set
     End Property
     Public Shared Property TA05Row As DataRow
@@ -158,7 +158,7 @@ Partial Public Class BookingService
     End Function
     ''' <summary>
     ''' Looks up a column in the current record whose table is named by the column's first four
-    ''' characters, so "T905_Nr" is read from the work step row. An unknown prefix, a prefix whose
+    ''' characters, so "T905_Nr" is read from the workplace row. An unknown prefix, a prefix whose
     ''' row is unset, or a name shorter than four characters gives Nothing. A known prefix with a
     ''' missing column throws from DataRow.Item.
     ''' </summary>
@@ -168,9 +168,9 @@ Partial Public Class BookingService
         Dim dr As DataRow = Nothing
         Select Case tablename.ToUpper
             Case "T910"
-                dr = kt100_Var.WorkRow
+                dr = kt100_Var.PersonRow
             Case "T905"
-                dr = kt100_Var.WorkStepRow
+                dr = kt100_Var.WorkplaceRow
             ' TA22 columns are read from the same booking row as TA06 columns.
             Case "TA22", "TA06"
                 dr = kt100_Var.drta06
@@ -187,7 +187,7 @@ Partial Public Class BookingService
         Return functionReturnValue
     End Function
     ''' <summary>
-    ''' Returns an empty string when no work step row is set.
+    ''' Returns an empty string when no workplace row is set.
     ''' </summary>
     Public Shared Function T905NrGet() As String
         Dim functionReturnValue As String = ""

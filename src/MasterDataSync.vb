@@ -254,10 +254,10 @@ Public Class MasterDataSync
                 dt.WriteXml(fs.Name)
                 ' The cached table is disposed and cleared so the in-memory copy does not
                 ' outlive the file it was read from.
-                If WorkTable IsNot Nothing Then
-                    WorkTable.Dispose()
+                If PersonTable IsNot Nothing Then
+                    PersonTable.Dispose()
                 End If
-                WorkTable = Nothing
+                PersonTable = Nothing
                 lret = True
             End If
         End If
@@ -271,10 +271,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If OrderTable IsNot Nothing Then
-                    OrderTable.Dispose()
+                If CardTable IsNot Nothing Then
+                    CardTable.Dispose()
                 End If
-                OrderTable = Nothing
+                CardTable = Nothing
                 lret = True
             End If
         End If
@@ -288,10 +288,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If JobTable IsNot Nothing Then
-                    JobTable.Dispose()
+                If CostCentreTable IsNot Nothing Then
+                    CostCentreTable.Dispose()
                 End If
-                JobTable = Nothing
+                CostCentreTable = Nothing
                 lret = True
             End If
         End If
@@ -323,10 +323,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If WorkStepTable IsNot Nothing Then
-                    WorkStepTable.Dispose()
+                If WorkplaceTable IsNot Nothing Then
+                    WorkplaceTable.Dispose()
                 End If
-                WorkStepTable = Nothing
+                WorkplaceTable = Nothing
                 lret = True
             End If
         End If
@@ -341,10 +341,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If ScreenTable IsNot Nothing Then
-                    ScreenTable.Dispose()
+                If TerminalGroupTable IsNot Nothing Then
+                    TerminalGroupTable.Dispose()
                 End If
-                ScreenTable = Nothing
+                TerminalGroupTable = Nothing
                 lret = True
             End If
         End If
@@ -366,10 +366,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If TimeTable IsNot Nothing Then
-                    TimeTable.Dispose()
+                If PersonInfoTable IsNot Nothing Then
+                    PersonInfoTable.Dispose()
                 End If
-                TimeTable = Nothing
+                PersonInfoTable = Nothing
                 lret = True
             End If
         End If
@@ -427,7 +427,7 @@ Public Class MasterDataSync
     End Function
 
     ''' <summary>
-    ''' Exports the T900 personnel number ranges and drops the cached BookingTable after the
+    ''' Exports the T900 personnel number ranges and drops the cached GlobalParamTable after the
     ''' file is written.
     ''' </summary>
     Function ExportT900(ByVal AOverwrite As Boolean) As Boolean
@@ -449,10 +449,10 @@ Public Class MasterDataSync
             If fs IsNot Nothing Then
                 fs.Close()
                 dt.WriteXml(fs.Name)
-                If BookingTable IsNot Nothing Then
-                    BookingTable.Dispose()
+                If GlobalParamTable IsNot Nothing Then
+                    GlobalParamTable.Dispose()
                 End If
-                BookingTable = Nothing
+                GlobalParamTable = Nothing
                 lret = True
             End If
         End If

@@ -85,17 +85,17 @@ Public Module kt100_Var
     Public Const ctppr_GLog As String = "X998_Log"
     Public Const ctppr_ScanCardNo As String = "X998_ScanCardNo"
 
-    Public BookingTable As DataTable
-    Public OrderTable As DataTable
-    Public JobTable As DataTable
-    Public WorkStepTable As DataTable
-    Public ScreenTable As DataTable
-    Public TimeTable As DataTable
+    Public GlobalParamTable As DataTable
+    Public CardTable As DataTable
+    Public CostCentreTable As DataTable
+    Public WorkplaceTable As DataTable
+    Public TerminalGroupTable As DataTable
+    Public PersonInfoTable As DataTable
     Public ParameterTable As DataTable
-    Public WorkTable As DataTable
-    Public WorkRow As DataRow
-    Public JobRow As DataRow
-    Public WorkStepRow As DataRow
+    Public PersonTable As DataTable
+    Public PersonRow As DataRow
+    Public CostCentreRow As DataRow
+    Public WorkplaceRow As DataRow
     Public drta05 As DataRow
     Public drta06 As DataRow
     Public drta06buch As DataRow

@@ -56,11 +56,11 @@ Public Class StartupTests
         Dim lPersons As DataTable = TestEnv.Table("T910_Personalliste")
         lPersons.Rows(0)("T910_Name") = "Mayer"
         CType(SysVar.DBCon, StandInConnection).Save(lPersons)
-        WorkTable = lPersons
+        PersonTable = lPersons
         Assert.True(BookingService.DataAccess.ExportStammdaten(False))
-        Assert.Null(WorkTable)
-        Assert.True(BookingService.T910Read(False, False, "1001", WorkTable, WorkRow))
-        Assert.Equal("Mayer", WorkRow("T910_Name"))
+        Assert.Null(PersonTable)
+        Assert.True(BookingService.T910Read(False, False, "1001", PersonTable, PersonRow))
+        Assert.Equal("Mayer", PersonRow("T910_Name"))
     End Sub
 
 End Class

@@ -24,8 +24,8 @@ Friend Module TestEnv
         IO.File.WriteAllText(IO.Path.Combine(lDir, "SBSTools.ini"),
                              IO.File.ReadAllText(IO.Path.Combine(lSample, "SBSTools.ini")) & vbLf & AChanges.Replace(";", vbLf))
         Environment.SetEnvironmentVariable("SBSTOOLS_SETTINGS", IO.Path.Combine(lDir, "SBSTools.ini"))
-        WorkTable = Nothing : WorkStepTable = Nothing : ScreenTable = Nothing
-        WorkRow = Nothing : JobRow = Nothing : WorkStepRow = Nothing : drta05 = Nothing : drta06 = Nothing : RowT951 = Nothing
+        PersonTable = Nothing : WorkplaceTable = Nothing : TerminalGroupTable = Nothing
+        PersonRow = Nothing : CostCentreRow = Nothing : WorkplaceRow = Nothing : drta05 = Nothing : drta06 = Nothing : RowT951 = Nothing
         clv_TrmParams = Nothing
         clv_FktParams.Clear()
         SysVar.DBCon = Nothing
