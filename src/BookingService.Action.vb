@@ -485,7 +485,7 @@ Partial Public Class BookingService
 
         Dim lv_Select As String
         Dim lv_ret As String
-        Dim lv_drRes As DataSet = Nothing
+        Dim lv_dsRes As DataSet = Nothing
         Dim lv_dtRes As DataTable
         Dim lv_dr As DataRow
         Dim lv_P As Object = Nothing
@@ -505,9 +505,9 @@ Partial Public Class BookingService
         lv_Select = " select * from ksmaster.dbo.kstf_T951AktPerson('" & Replace(AppContext.G_Comp.Nr, "'", "''") & "'"
         lv_Select += ",'" & Replace(APlatz, "'", "''") & "'"
         lv_Select += ")"
-        lv_drRes = SqlAccess.GetDataSql("T951", lv_Select, lv_P, Nothing, "", Nothing)
-        If Not lv_drRes Is Nothing Then
-            lv_dtRes = lv_drRes.Tables("T951")
+        lv_dsRes = SqlAccess.GetDataSql("T951", lv_Select, lv_P, Nothing, "", Nothing)
+        If Not lv_dsRes Is Nothing Then
+            lv_dtRes = lv_dsRes.Tables("T951")
             If Not lv_dtRes Is Nothing Then
                 If lv_dtRes.Rows.Count > 0 Then
                     ' The first person whose staff record is read and whose CheckKommt returns an

@@ -20,7 +20,7 @@ Partial Public Class BookingService
         PNR_Buch = ""
         Dim Ldat As Date = Now
         Dim lDrT951 As DataRow = Nothing
-        Dim lt905nr As String = ""
+        Dim lKst As String = ""
         Dim ltaetok As String = ""
         Dim lsekok As Integer = 0
         Dim secDiff As TimeSpan
@@ -58,14 +58,14 @@ Partial Public Class BookingService
             '17.04.15 nur bei Network !! Jobzeit kann unterschiedlich sein !!
             '---------------------------------------------
             '---Tagid bestimmen
-            Dim lconfAbwesenheit As String
-            lconfAbwesenheit = "0"
+            Dim lconfValue As String
+            lconfValue = "0"
             If Not PersonRow("T910_KstK") Is DBNull.Value Then
-                lconfAbwesenheit = PersonRow("T910_KstK")
+                lconfValue = PersonRow("T910_KstK")
             End If
             AKstK = 0
-            If IsNumeric(lconfAbwesenheit) Then
-                AKstK = CInt(lconfAbwesenheit)
+            If IsNumeric(lconfValue) Then
+                AKstK = CInt(lconfValue)
             End If
             '---------------------------------------
             If T951BD1LastSa(lPersNr, Now, lDrT951, ktBuchung.ball, Nothing) Then
@@ -82,10 +82,10 @@ Partial Public Class BookingService
                 '---achtung nur bei G oder K 20.04.2016
                 '---Pruefung TA29 des letzen Satzes im Verhaeltniss zu den aktuellen !!
                 If ASa = "K" Or ASa = "G" Then
-                    lconfAbwesenheit = clv_TrmParams.GetValue("X998_BOOKPNRDIST")
+                    lconfValue = clv_TrmParams.GetValue("X998_BOOKPNRDIST")
                     lsekok = 0
-                    If IsNumeric(lconfAbwesenheit) Then
-                        lsekok = CInt(lconfAbwesenheit)
+                    If IsNumeric(lconfValue) Then
+                        lsekok = CInt(lconfValue)
                     End If
                     If lsekok > -1 Then
                         secDiff = Now.Subtract(lDrT951("T951_DatumTS"))
@@ -119,7 +119,7 @@ Partial Public Class BookingService
 
         If ASa = "K" Then
             '-----------------------------------------------
-            lt905nr = PersonRow("T910_KST")
+            lKst = PersonRow("T910_KST")
             ' Workplace priority, lowest to highest: worker master, last booking (AKstK 1),
             ' terminal (AKstK 3), AT905Nr passed in.
             APlatz = PersonRow("T910_Platz")
@@ -127,7 +127,7 @@ Partial Public Class BookingService
             If AKstK = 1 Then
                 '---Kostenstelle aus der letzen Buchung !!
                 If Not lDrT951 Is Nothing Then
-                    lt905nr = lDrT951("T951_KST")
+                    lKst = lDrT951("T951_KST")
                     If Not lDrT951("T951_ArbIst") Is DBNull.Value Then
                         APlatz = lDrT951("T951_ArbIst")
                     End If
@@ -150,7 +150,7 @@ Partial Public Class BookingService
                 ASa = "A"
             End If
             If (AKst.Length = 0) Then
-                AKst = lt905nr
+                AKst = lKst
             End If
         End If
 
@@ -484,7 +484,7 @@ Partial Public Class BookingService
         Dim dstmp As DataSet
         Dim dttmp As DataTable
         Dim lresult As Object
-        Dim lDrT951 As DataRow
+        Dim lDrTA51 As DataRow
 
         Dim lsql As String = ""
         Dim lPersnr As Int64
@@ -513,20 +513,20 @@ Partial Public Class BookingService
         End If
 
         For i As Integer = 0 To dttmp.Rows.Count - 1
-            lDrT951 = dttmp.Rows(i)
-            If lDrT951("TA21_Typ") <> "3" Or lDrT951("TA21_StartAgain") = 1 Then
+            lDrTA51 = dttmp.Rows(i)
+            If lDrTA51("TA21_Typ") <> "3" Or lDrTA51("TA21_StartAgain") = 1 Then
                 ' Duplicates are detected by substring search, so a workplace whose id appears
                 ' inside one already listed is also skipped. AFA is appended to, not reset.
-                If InStr(AFA, lDrT951("TA51_Platz_Ist")) = 0 Then
+                If InStr(AFA, lDrTA51("TA51_Platz_Ist")) = 0 Then
                     If AFA.Length > 0 Then
                         AFA += ", "
                     End If
-                    AFA += lDrT951("TA51_Platz_Ist")
+                    AFA += lDrTA51("TA51_Platz_Ist")
                 End If
             End If
             '---Arbeitsgang#1
-            If lDrT951("TA21_Typ") = 3 Then
-                AGK = lDrT951("TA51_Platz_Ist")
+            If lDrTA51("TA21_Typ") = 3 Then
+                AGK = lDrTA51("TA51_Platz_Ist")
             End If
         Next
 

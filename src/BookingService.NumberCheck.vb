@@ -172,7 +172,7 @@ Partial Public Class BookingService
         Dim bmSa As String
         Dim tmpSA As String = ASA
         Dim tmpFANummer As String
-        Dim tmpT910_Nr As String = ""
+        Dim tmpT904_Nr As String = ""
         Dim tmpT905_Nr As String = ""
         Dim tmpTA06_BelegNr As String = ""
         Dim bmScantyp As ktScanTyp
@@ -220,9 +220,9 @@ Partial Public Class BookingService
         If Mid(ASA, 1, 1) = "Z" Then bmSa = tmpSA Else bmSa = clv_FktParams.GetValue("Satzart")   'Sa immer Satzart aus den Terminal-Parametern
 
         If Not CostCentreRow Is Nothing Then
-            tmpT910_Nr = CostCentreRow("T904_Nr")
+            tmpT904_Nr = CostCentreRow("T904_Nr")
         Else
-            tmpT910_Nr = ""
+            tmpT904_Nr = ""
         End If
 
         If Not WorkplaceRow Is Nothing Then
@@ -288,9 +288,9 @@ Partial Public Class BookingService
         Dim RetNr As String = ""
         Dim bmNr As String
         Dim drResult As DataRow
-        Dim bmPoKostTyp As String
+        Dim PrefGeht As String
 
-        Dim istFA As Boolean = False
+        Dim istKGBuchung As Boolean = False
         Dim isKG As Boolean = False
 
         Dim PrefKommt As String
@@ -304,22 +304,22 @@ Partial Public Class BookingService
         ' and the first match wins. A longer prefix that starts with an earlier, shorter one is
         ' therefore never reached.
         PrefKommt = clv_TrmParams.GetValue("X998_KGKOMMT")
-        bmPoKostTyp = clv_TrmParams.GetValue("X998_KGGEHT")
+        PrefGeht = clv_TrmParams.GetValue("X998_KGGEHT")
 
         If PrefKommt.Length > 0 Then isKG = True    '8.6.18
 
         If (PrefKommt.Length > 0) And (Mid(bmNr, 1, PrefKommt.Length) = PrefKommt) Then   'Kommt-Buchung erkannt bei Nummer, DATEV-konform NEU 26.11.18
-            istFA = True     '26.11.18 ???
+            istKGBuchung = True     '26.11.18 ???
         End If
 
         ' Without a Kommt prefix, every number not starting with "$" becomes an arrival booking
         ' here. All later prefix checks are then skipped, because the function is no longer
         ' acfNone.
         If (PrefKommt.Length = 0) And (Mid(bmNr, 1, 1) <> "$") Then                   'Kommt-Buchung erkannt bei Nummer
-            istFA = True
+            istKGBuchung = True
         End If
 
-        If istFA Then            '8.6.18 neu
+        If istKGBuchung Then            '8.6.18 neu
 
             ASA = ""
             ' The Kommt check runs whatever function came in. An incoming KstFunction only sets
@@ -331,7 +331,7 @@ Partial Public Class BookingService
                     ASA = "K"
                     ' With the same prefix for Kommt and Gehen the direction cannot be told apart,
                     ' so no record type is set.
-                    If PrefKommt = bmPoKostTyp Then ASA = ""
+                    If PrefKommt = PrefGeht Then ASA = ""
 
                 End If
 
@@ -358,17 +358,17 @@ Partial Public Class BookingService
             If PrefKommt.Length > 0 Then isKG = True
 
             If PrefKommt.Length > 0 And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then   'Prefix für Kommt oder Gehen Buchung ???? NEU 26.11.18
-                istFA = True
+                istKGBuchung = True
             End If
 
             ' Reached only when a Kommt prefix is set but did not match. With an empty Gehen
             ' prefix, every number not starting with "$" becomes a departure booking, and the
             ' number keeps all its characters.
             If PrefKommt.Length = 0 And Mid(bmNr, 1, 1) <> "$" Then                   'Kommt-Buchung erkannt bei Nummer
-                istFA = True
+                istKGBuchung = True
             End If
 
-            If istFA Then
+            If istKGBuchung Then
                 If Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
 
                     AFunktion = kt100_Var.BuFunction.KgFunction

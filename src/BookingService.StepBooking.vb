@@ -18,7 +18,7 @@ Partial Public Class BookingService
         Dim mengegut As Double = 0.0
         Dim SubMe As Double = 0.0
         Dim dauer As Integer = 0
-        Dim rueckverfahren As String = ""
+        Dim platz As String = ""
         Dim T910_Nr As Long = 0
 
         Dim AnmTS As Date = Now
@@ -33,7 +33,7 @@ Partial Public Class BookingService
             T910_Nr = PersonRow("T910_Nr")
         End If
         If Not WorkplaceRow Is Nothing Then
-            rueckverfahren = WorkplaceRow("T905_Nr")
+            platz = WorkplaceRow("T905_Nr")
         End If
 
         If SBSTools.G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7",
@@ -45,14 +45,14 @@ Partial Public Class BookingService
 
         If G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7 TA55GetLastOrder",
                                         CStr(drta06buch("TA06_BelegNr")), Nothing)
-        drta55 = SBSTools.DataService.TA55GetLastOrder(rueckverfahren)
+        drta55 = SBSTools.DataService.TA55GetLastOrder(platz)
 
         REM Beginn der aktuellen Buchung
         If dauer = 1 Then
             REM Letzte Buchung ermitteln
             If G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7 TA55LastBook",
                                             CStr(drta06buch("TA06_BelegNr")), Nothing)
-            drta06bdL = TA55LastBook(rueckverfahren, T910_Nr)
+            drta06bdL = TA55LastBook(platz, T910_Nr)
             If Not drta06bdL Is Nothing Then
                 AnmTS = drta06bdL("DatumTS")
                 AnmTS = AnmTS.AddSeconds(1)
@@ -189,7 +189,7 @@ Partial Public Class BookingService
             If showmde Then
 
                 If AInputMenge = 1 Then
-                    mengegut = MDEGetIstMenge(rueckverfahren)
+                    mengegut = MDEGetIstMenge(platz)
                 End If
             End If
             AFAMeGut = mengegut

@@ -145,8 +145,8 @@ Public Class CLA_SCHL_FA_FURNIER
         Dim Cl_TA20 As SBSTools.CollectionVars = Nothing
         Dim Clv_TA29Test As SBSTools.CollectionVars = Nothing
         Dim sDateTimeSoll As String = ""
-        Dim sU13 As String = ""
         Dim sArtGr As String = ""
+        Dim sArtikelNr As String = ""
         Dim sXMLTA06 As String = ""
         Dim sAkPos As String = ""
         Dim i As Integer
@@ -157,19 +157,19 @@ Public Class CLA_SCHL_FA_FURNIER
 
         Cl_TA01 = ImportTA01(Adr, sDateTimeSoll)
 
-        sArtGr = "FU_FIX"
-        Dr_TA20 = SBSTools.DataService.TA20Get(sArtGr, Nothing)
+        sArtikelNr = "FU_FIX"
+        Dr_TA20 = SBSTools.DataService.TA20Get(sArtikelNr, Nothing)
         If Not (Dr_TA20 Is Nothing) Then
-            sU13 = Dr_TA20("TA20_ArtGr")
+            sArtGr = Dr_TA20("TA20_ArtGr")
         End If
 
 
         ' The order record must exist before the steps, because each step takes its TA05_FA_NR.
-        Cl_TA05 = ImportTA05(Adr, sDateTimeSoll, AFileName, Cl_TA01, Dr_TA20, sArtGr)
+        Cl_TA05 = ImportTA05(Adr, sDateTimeSoll, AFileName, Cl_TA01, Dr_TA20, sArtikelNr)
 
 
         ' Work steps are the TA18 rows for the article group read from the "FU_FIX" TA20 record.
-        Dt_TA18 = SBSTools.DataService.TA18GetTable(sU13, Nothing)
+        Dt_TA18 = SBSTools.DataService.TA18GetTable(sArtGr, Nothing)
 
         If Not (Dt_TA18 Is Nothing) Then
 
@@ -194,7 +194,7 @@ Public Class CLA_SCHL_FA_FURNIER
                 Cl_TA06.Put(Dr_TA18("TA18_Bez"), "TA06_AGBEZ")
                 Cl_TA06.Put(Dr_TA18("TA18_Platz"), "TA06_PLATZ_SOLL")
 
-                Cl_TA06.Put(sArtGr, "TA06_ARTIKELNR")
+                Cl_TA06.Put(sArtikelNr, "TA06_ARTIKELNR")
                 Cl_TA06.Put("01", "TA06_RUECKART")
                 Cl_TA06.Put("QM3", "TA06_MEEINHEIT")
                 Cl_TA06.Put("1", "TA06_MEFAKTOR")
@@ -258,7 +258,7 @@ Public Class CLA_SCHL_FA_FURNIER
         Dim Id As String = ""
         Dim Id_KD_AUFNR As String = ""
         Dim sPositionID As String = ""
-        Dim xtrxxx As String
+        Dim xUpdate As String
         Dim xOrginal As String
         Dim sAusgang As String = ""
         Dim sArtikelNr As String = ""
@@ -325,9 +325,9 @@ Public Class CLA_SCHL_FA_FURNIER
 
         Id = ImportTA05.GetValue("TA05_FA_NR")
         xOrginal = SBSTools.DataService.XMLFromCl("TA05_FAK1", ImportTA05)
-        xtrxxx = SBSTools.DataService.XMLFromCl("TA05_FAK1", Clv_TA05_2)
+        xUpdate = SBSTools.DataService.XMLFromCl("TA05_FAK1", Clv_TA05_2)
 
-        sAusgang = SBSTools.DataService.XML_InsertRecord("TA05_FAK1", Id, xOrginal, xtrxxx, DateImport, False, Nothing, False)
+        sAusgang = SBSTools.DataService.XML_InsertRecord("TA05_FAK1", Id, xOrginal, xUpdate, DateImport, False, Nothing, False)
 
 
     End Function
