@@ -126,21 +126,21 @@ Partial Public Class BookingService
 
         Pruef_PNrFkt = False
 
-        ' Only functions 0 and 3 set AktAction. For every other value it keeps what the caller
+        ' Only KgFunction and TA05Function set AktAction. For every other value it keeps what the caller
         ' passed in, and the result stays False.
         Select Case ABuFunction
-            Case 0 'Kommen Gehen, erzeugen Status M
+            Case kt100_Var.BuFunction.KgFunction 'Kommen Gehen, erzeugen Status M
                 Pruef_PNrFkt = HandleKgFunction(AActiveFkt1, ASerial, AktAction, AScanTyp, AMsg)
-            Case 1
-            Case 2
-            Case 3 'FA ANr scannen
+            Case kt100_Var.BuFunction.KstFunction
+            Case kt100_Var.BuFunction.T905Function
+            Case kt100_Var.BuFunction.TA05Function 'FA ANr scannen
                 AktAction = PruefPnr_TA05(AScanValue, T905_NrSelected, "TA05NR", AppModScreen2, False, AActiveFkt1, AMsgFkt, AMsg, AMsgDlg)
-            Case 5
-            Case 7
-            Case 9
-            Case 10
-            Case 11
-            Case 12
+            Case kt100_Var.BuFunction.acfPause
+            Case kt100_Var.BuFunction.acfInfo
+            Case kt100_Var.BuFunction.acfFAEnd
+            Case kt100_Var.BuFunction.acfWeBtnbAct
+            Case kt100_Var.BuFunction.acFAAdminGK
+            Case kt100_Var.BuFunction.acFAAdmin
         End Select
 
 

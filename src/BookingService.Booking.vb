@@ -291,8 +291,8 @@ Partial Public Class BookingService
 
     End Function
     ''' <summary>
-    ''' Only actions 0, 1, 8, 9 with ADlgPos above 0, and action 10, return True; action 7 and any
-    ''' other value return False and change nothing.
+    ''' Only ktacAdmin, ktacBuchung, ktacTA06FA and ktacTA06GK with ADlgPos above 0, and
+    ''' ktacTA06END, return True; ktacIgnore and any other action return False and change nothing.
     ''' </summary>
     Public Shared Function PNR_Buch4Clear(ADlgPos As Integer, AScanValue As String, ASA As String, AT905Nr As String,
                                   ByRef AktAction As Integer, AGKEnd As Boolean, ByRef AActiveFkt1 As String,
@@ -311,7 +311,7 @@ Partial Public Class BookingService
             S995Log(JobId, G_TerminalName, "Pruef_PNr_ClearMem", AActiveFkt1 + " " + AktAction.ToString + " " + T905_NrSelected, PersonRow, Nothing, Nothing)
         End If
         Select Case AktAction
-            Case 0, 1, 8, 9
+            Case ktAction.ktacAdmin, ktAction.ktacBuchung, ktAction.ktacTA06FA, ktAction.ktacTA06GK
                 '---Terminal Msg loeschen
                 ' - ADlgPos > 0 ----------------------
                 If ADlgPos > 0 Then
@@ -387,7 +387,7 @@ Partial Public Class BookingService
                 ' Runs for these actions even when ADlgPos is 0 and nothing else was cleared.
                 clv_FktParams.Clear()
                 '----------------exit ------------------------
-            Case 10
+            Case ktAction.ktacTA06END
                 AMsgFkt = ""
                 If AGKEnd = True Then
                     ' PersonRow must be set when AGKEnd is True.
@@ -395,7 +395,7 @@ Partial Public Class BookingService
                     AMsgZeit = GetDate(16, Now, G_SepDate, G_SepTime, True)
                 End If
                 PNR_Buch4Clear = True
-            Case 7
+            Case ktAction.ktacIgnore
         End Select
 
         '---------------------------------

@@ -256,19 +256,19 @@ Partial Public Class BookingService
         End Select
 
 
-        ' On a hit the function is reset to 0. On a miss the result is still True unless the
-        ' function is 6.
+        ' On a hit the function is reset to KgFunction. On a miss the result is still True unless
+        ' the function is acfNone.
         If T910Read(G_TerminalServer, G_ScanCardNo, bmFunktion, Testdt910, PersonRow) Then
             RetVal = True
 
-            ABuFunction = 0
+            ABuFunction = kt100_Var.BuFunction.KgFunction
 
 
             If G_Log >= 11 Then to001_Msg.MsgLog("kt001_Pruef_PNr - T910Read gefunden ScanCard:" & G_ScanCardNo.ToString & " Nr:" & bmFunktion, "TermLog", 0)
 
         Else
             RetVal = False
-            If ABuFunction <> 6 Then RetVal = True
+            If ABuFunction <> kt100_Var.BuFunction.acfNone Then RetVal = True
 
             PersonRow = Nothing
             If G_Log >= 11 Then to001_Msg.MsgLog("kt001_Pruef_PNr - T910Read gefunden ScanCard:" & G_ScanCardNo.ToString & " Nr:" & bmFunktion, "TermLog", 0)
