@@ -58,10 +58,8 @@ Partial Public Class BookingService
         Dim lv_Dauer As Date = Now
         Dim lv_ret As String = ""
         Dim lv_drX998 As DataRow = Nothing
-        Dim lv_xmlFile As New Xml.XmlDocument
         Dim bXmlExist As Boolean
         Dim lv_fromTab As Boolean = False
-        Dim lv_fromXml As Boolean = False
 
 
         '****************************************************************
@@ -492,7 +490,6 @@ Partial Public Class BookingService
         Dim i As Integer
         Dim lv_Name As String = ""
         Dim lv_Vorname As String = ""
-        Dim lv_Text As String = ""
         Dim lv_Msg1 As String = ""
         Dim lv_Msg2 As String = ""
         Dim lv_Info1 As String = ""
@@ -539,7 +536,6 @@ Partial Public Class BookingService
 #Enable Warning BC42105 ' Funktion gibt nicht für alle Codepfade einen Wert zurück
 
         Dim lv_Msg As String = ""
-        Dim lv_Text As String = ""
 
         ' A work step with TA06_Auf_Stat "3" is rejected with MSG0076 and a beep. Any other status
         ' returns an empty text, which means accepted.

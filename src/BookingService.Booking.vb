@@ -18,15 +18,10 @@ Partial Public Class BookingService
     Public Shared Function PNR_Buch(ByRef ASa As String, ByRef AKst As String, AT905Nr As String, ATA29Nr As String,
                          ByRef APlatz As String, ByRef ATagid As String, ByRef AKstK As Integer) As String
         PNR_Buch = ""
-        Dim Ldat As Date = Now
         Dim lDrT951 As DataRow = Nothing
         Dim lKst As String = ""
-        Dim ltaetok As String = ""
         Dim lsekok As Integer = 0
         Dim secDiff As TimeSpan
-        Dim lZeitarten As String
-        Dim ltest As Boolean = False
-        Dim lMessage As String
         Dim lPersNr As Int64
         If Not PersonRow Is Nothing Then
             lPersNr = PersonRow("T910_Nr")
@@ -198,7 +193,6 @@ Partial Public Class BookingService
         Dim lkommenDB As Boolean = True
         Dim litem As String = "0"
         Dim loptLog As Integer = 0
-        Dim ls100 As String = ""
         Dim lZeitart As String = ""
         Dim lDrT905 As DataRow = Nothing
         Dim lDrT910 As DataRow = Nothing
@@ -565,7 +559,6 @@ Partial Public Class BookingService
         Dim lDataTabl As DataTable = Nothing
         Dim lDrAuf As DataRow = Nothing
         '-----------------------------------------------
-        Dim lsort As String = ""
         '---
         lsql = "Select * from ksmaster.dbo.kstf_TA5_LastFARunGK2FB1("
         lsql += "'" + Replace(G_Comp.Nr, "'", "''") + "'"

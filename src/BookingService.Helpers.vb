@@ -32,7 +32,6 @@ Partial Public Class BookingService
         Dim lDt As DataTable = Nothing
         Dim dr_t951 As DataRow = Nothing
         Dim dr_t940 As DataRow = Nothing
-        Dim dr_t940p As DataRow = Nothing
         Dim lTagId As String = ""
         Dim xTimeModel As TimeModel = Nothing
         Dim laz_sk As String = "0"
@@ -127,7 +126,7 @@ Partial Public Class BookingService
                     ' A fractional value is rounded by CInt, with ties going to the even
                     ' number. A value outside the Integer range throws to the caller, because
                     ' there is no Try here.
-                    lRet = CInt(CInt(lDr.Item("MengeFASensor")).ToString)
+                    lRet = CInt(lDr.Item("MengeFASensor"))
                 End If
             End If
         End If
@@ -143,7 +142,6 @@ Partial Public Class BookingService
         Dim lau As String = ""
         Dim lpl As String = ""
         Dim lpers As String = ""
-        Dim ltkom As String = ""
         If G_NetworkExist = False Then Exit Sub
         If adrt910 IsNot Nothing Then
             lpers = adrt910.Item("T910_Nr").ToString

@@ -19,7 +19,6 @@ Partial Public Class BookingService
         Dim LDatumTsOut As String
         Dim LMengeId As Long = 0
         Dim LBemerkung As String
-        Dim LdrTA56 As DataRow = Nothing
 
         If G_Log >= 11 Then
             MsgLog("TA06BuchTA55Menge - kspr_TA55BuchAg", "TermLog", 0)
@@ -353,7 +352,6 @@ Partial Public Class BookingService
         Dim LRet As Object = Nothing
         Dim LSQL As String = ""
         Dim LTable As DataTable = Nothing
-        Dim LdrTmp As DataRow = Nothing
         LSQL = "Select * from  ksmaster.dbo.kstf_TA56Last("
         LSQL += "'" & SqlText(SBSTools.AppContext.G_Comp.Nr) & "'"
         LSQL = LSQL & ",'" & SqlText(APlatz) & "'"
@@ -464,12 +462,7 @@ Partial Public Class BookingService
 
     Private Shared Function CreateTA05TA06(ByVal AFANr As String, ByVal APlatzIst As String) As DataRow
         CreateTA05TA06 = Nothing
-        Dim LCl As SBSTools.CollectionVars = Nothing
         Dim LVorgNr, LVaAr, LSuTyp, LAufNr As String
-        Dim LdrTA05 As DataRow = Nothing
-        Dim LTA05Table As DataTable = Nothing
-        Dim LdrTA05test As DataRow = Nothing
-        Dim LClDetails As Collection = New Collection
 
         ' For a 16-character number, characters 1-6 give LVorgNr, 7-12 give LVaAr, 13-14 give
         ' LSuTyp and 15-16 give LAufNr.
@@ -499,7 +492,6 @@ Partial Public Class BookingService
         Dim LRet As Object = Nothing
         Dim LTable As DataTable = Nothing
         Dim LDs As DataSet = Nothing
-        Dim LTA06Test As DataRow = Nothing
 
         LSQL = "Select * from ksmaster.dbo.kstf_TA06Platz("
         LSQL += "'" & SqlText(SBSTools.AppContext.G_Comp.Nr) & "'"

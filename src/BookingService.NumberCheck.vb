@@ -668,7 +668,6 @@ Partial Public Class BookingService
         Dim ls As String = ""
         Dim lt As String = ""
         Dim lp As String = ""
-        Dim lj As String = ""
 
         ' No entry is written without network, and nothing is queued.
         If G_NetworkExist = False Then Exit Sub

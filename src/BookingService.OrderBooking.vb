@@ -17,10 +17,7 @@ Partial Public Class BookingService
 
     Public Shared Function BuFANr0Status(ByRef AGlobal As Integer) As String
         Dim esg As String = ""
-        Dim ret As String = ""
-        Dim sErg As String = ""
 
-        Dim ok As Boolean = True
 
         If G_Log = 11 Then S995Log(kt100_Var.JobId, G_TerminalName, "TA06BuchTA55", kt100_Var.drta06("TA06_BelegNr"), Nothing)
 
@@ -66,7 +63,6 @@ Partial Public Class BookingService
 
     Public Shared Function BuchTA51_0(ATA22Dauer As Integer, ByRef ATSAnf As String, ByRef AStatusMenge As String) As String
         Dim esg As String = ""
-        Dim ret As String = ""
         Dim sErg As String = ""
         Dim dr As DataRow
         Dim dtTS As Date = ATSAnf
@@ -139,11 +135,9 @@ Partial Public Class BookingService
                                       AFAArt As String, AAnfangTS As String) As String
         Dim esg As String = ""
         Dim bs As MsgSuppress
-        Dim ret As String = ""
 
         Dim BuArt As String = "P"
         Dim dr As DataRow
-        Dim RowT950 As DataRow
 
         Dim sqlcmdd As String = ""
 

@@ -37,21 +37,21 @@ Partial Public Class BookingService
         End If
 
         If SBSTools.G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7",
-                         CStr(drta06buch("TA06_BelegNr")), Nothing)
+                         drta06buch("TA06_BelegNr"), Nothing)
         AFAStatus = "30"
         If drta06buch("TA22_FAEnde") = 0 Then AFAStatus = "25"
 
         dauer = CInt(drta06buch("TA22_Dauer"))
 
         If G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7 TA55GetLastOrder",
-                                        CStr(drta06buch("TA06_BelegNr")), Nothing)
+                                        drta06buch("TA06_BelegNr"), Nothing)
         drta55 = SBSTools.DataService.TA55GetLastOrder(platz)
 
         REM Beginn der aktuellen Buchung
         If dauer = 1 Then
             REM Letzte Buchung ermitteln
             If G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7 TA55LastBook",
-                                            CStr(drta06buch("TA06_BelegNr")), Nothing)
+                                            drta06buch("TA06_BelegNr"), Nothing)
             drta06bdL = TA55LastBook(platz, T910_Nr)
             If Not drta06bdL Is Nothing Then
                 AnmTS = drta06bdL("DatumTS")

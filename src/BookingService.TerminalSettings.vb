@@ -95,7 +95,7 @@ Partial Public Class BookingService
         ' "T12" and "5" gives "T5". It falls back to "TRM" when the key is missing or empty.
         SBSTools.AppContext.G_User.UserId = "T" + Mid(iVal, 1, 2)
         ' This reads X998_NR again, so the "RM" fallback above does not reach the display name.
-        SBSTools.AppContext.G_User.Name = CStr("Terminal " + kt100_Var.clv_TrmParams.GetValue("X998_NR"))
+        SBSTools.AppContext.G_User.Name = "Terminal " + kt100_Var.clv_TrmParams.GetValue("X998_NR")
 
         ' TerminalNr keeps the raw value and can be Nothing when the key is missing.
         TerminalNr = CStr(kt100_Var.clv_TrmParams.GetValue("X998_NR"))

@@ -213,7 +213,6 @@ Partial Public Class BookingService
     ''' </summary>
     Public Shared Sub Init(Optional ByVal ATerminalName As String = "")
         Dim OK_DBOpen As String = ""
-        Dim XXXXXVAR_user As String = ""
 
         SBSTools.AppContext.Init(False, ATerminalName)
         AddHandler SBSTools.DataService.OnLog, AddressOf kt002_OnLog

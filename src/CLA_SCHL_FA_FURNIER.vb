@@ -142,8 +142,6 @@ Public Class CLA_SCHL_FA_FURNIER
         Dim Cl_TA05 As SBSTools.CollectionVars = Nothing
         Dim Cl_TA01 As SBSTools.CollectionVars = Nothing
         Dim Cl_TA06 As SBSTools.CollectionVars = Nothing
-        Dim Cl_TA20 As SBSTools.CollectionVars = Nothing
-        Dim Clv_TA29Test As SBSTools.CollectionVars = Nothing
         Dim sDateTimeSoll As String = ""
         Dim sArtGr As String = ""
         Dim sArtikelNr As String = ""

@@ -105,7 +105,6 @@ Public Class MasterDataSync
     Public Function ExportCompany() As DataTable
 
         Dim dt As DataTable = Nothing
-        Dim ds As New DataSet
         Dim d_LastWrite As Date
         Dim fs As FileStream
 
@@ -134,7 +133,7 @@ Public Class MasterDataSync
         Dim lret As String = ""
         Dim lExist As Boolean = False
 
-        to001_Msg.MsgLog("X998Create Terminalname:" & G_TerminalName & " datapath::" & SysVar.Gs_DATAPATH & " Filename:" & x998xml, "TermLog", CType(0, EventLogEntryType))
+        to001_Msg.MsgLog("X998Create Terminalname:" & G_TerminalName & " datapath::" & SysVar.Gs_DATAPATH & " Filename:" & x998xml, "TermLog", 0)
         lExist = False
 
         'Versuch die X998Daten von Netzwerk aus DB zu lesen
@@ -166,7 +165,6 @@ Public Class MasterDataSync
     ''' </summary>
     Private Function X998LoadFromDB(ByVal ATerminal As String) As String
         Dim dt As DataTable = Nothing
-        Dim ds As New DataSet
         Dim fs As FileStream
         Dim d_LastWrite As Date
         Dim lRet As String = "loadfromdb"
@@ -235,7 +233,6 @@ Public Class MasterDataSync
     ''' </summary>
     Function ExportStammdaten(ByVal AOverwrite As Boolean) As Boolean
         Dim dt As DataTable
-        Dim ds As New DataSet
         Dim fs As FileStream
         Dim d_LastWrite As Date
         Dim lret As Boolean = False
@@ -381,7 +378,6 @@ Public Class MasterDataSync
     ''' </summary>
     Sub ExportSprache(Optional ByVal ASprachkn As String = "")
         Dim dt As DataTable
-        Dim ds As New DataSet
         Dim fs As FileStream
         Dim d_LastWrite As Date
 
@@ -402,7 +398,6 @@ Public Class MasterDataSync
     ''' </summary>
     Function ExportS997(ByVal AOverwrite As Boolean) As Boolean
         Dim dt As DataTable
-        Dim ds As New DataSet
         Dim fs As FileStream
         Dim d_LastWrite As Date
         Dim lret As Boolean = False
@@ -432,7 +427,6 @@ Public Class MasterDataSync
     ''' </summary>
     Function ExportT900(ByVal AOverwrite As Boolean) As Boolean
         Dim dt As DataTable
-        Dim ds As New DataSet
         Dim fs As FileStream
         Dim d_LastWrite As Date
         Dim lret As Boolean = False
