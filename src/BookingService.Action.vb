@@ -276,7 +276,7 @@ Partial Public Class BookingService
                         Case "STATUS"
                             AktAction = kt100_Var.ktAction.ktacStatus
                         Case "GKZUO"
-                            AktAction = kt100_Var.ktAction.KgAssignAction
+                            AktAction = kt100_Var.ktAction.ktacGKZuo
                         Case "TRM_PRTINFO"
                             AktAction = kt100_Var.ktAction.ktacInfoPrint
                         Case "ADMIN"

@@ -12,7 +12,7 @@ Partial Public Class BookingService
                                       ByRef AFAMeGut As Double, ByRef AFAMeGes As Double, ByRef AFANewScanFA As Integer, ByRef AFANewStatus As String, ByRef AFANewMeGes As Double, ByRef AFANewMe As Double) As String
 
         Dim MsgText As String = ""
-        Dim drta06bdL, drta55 As DataRow
+        Dim drta55Last, drta55 As DataRow
         Dim drta22 As DataRow = Nothing
         Dim AddMe As Double = 0.0
         Dim mengegut As Double = 0.0
@@ -52,9 +52,9 @@ Partial Public Class BookingService
             REM Letzte Buchung ermitteln
             If G_Log = 11 Then S995Log(JobID, G_TerminalName, "TA06BuchTA55Menge_Typ7 TA55LastBook",
                                             drta06buch("TA06_BelegNr"), Nothing)
-            drta06bdL = TA55LastBook(platz, T910_Nr)
-            If Not drta06bdL Is Nothing Then
-                AnmTS = drta06bdL("DatumTS")
+            drta55Last = TA55LastBook(platz, T910_Nr)
+            If Not drta55Last Is Nothing Then
+                AnmTS = drta55Last("DatumTS")
                 AnmTS = AnmTS.AddSeconds(1)
             End If
         End If

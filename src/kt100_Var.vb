@@ -230,7 +230,7 @@ Public Module kt100_Var
         ktacTA06FA
         ktacTA06GK
         ktacTA06END
-        KgAssignAction
+        ktacGKZuo
         ktacFABuch
         ktacFASerie
         ktacFABD
