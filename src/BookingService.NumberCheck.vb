@@ -293,7 +293,7 @@ Partial Public Class BookingService
         Dim istKGBuchung As Boolean = False
         Dim isKG As Boolean = False
 
-        Dim PrefKommt As String
+        Dim Pref As String
 
         ' Pref - Number = Prefix
 
@@ -303,19 +303,19 @@ Partial Public Class BookingService
         ' Prefixes are tried in a fixed order (Kommt, Gehen, KST, ARBMAS, PAUSE, INFO, FA, GKAUF)
         ' and the first match wins. A longer prefix that starts with an earlier, shorter one is
         ' therefore never reached.
-        PrefKommt = clv_TrmParams.GetValue("X998_KGKOMMT")
+        Pref = clv_TrmParams.GetValue("X998_KGKOMMT")
         PrefGeht = clv_TrmParams.GetValue("X998_KGGEHT")
 
-        If PrefKommt.Length > 0 Then isKG = True    '8.6.18
+        If Pref.Length > 0 Then isKG = True    '8.6.18
 
-        If (PrefKommt.Length > 0) And (Mid(bmNr, 1, PrefKommt.Length) = PrefKommt) Then   'Kommt-Buchung erkannt bei Nummer, DATEV-konform NEU 26.11.18
+        If (Pref.Length > 0) And (Mid(bmNr, 1, Pref.Length) = Pref) Then   'Kommt-Buchung erkannt bei Nummer, DATEV-konform NEU 26.11.18
             istKGBuchung = True     '26.11.18 ???
         End If
 
         ' Without a Kommt prefix, every number not starting with "$" becomes an arrival booking
         ' here. All later prefix checks are then skipped, because the function is no longer
         ' acfNone.
-        If (PrefKommt.Length = 0) And (Mid(bmNr, 1, 1) <> "$") Then                   'Kommt-Buchung erkannt bei Nummer
+        If (Pref.Length = 0) And (Mid(bmNr, 1, 1) <> "$") Then                   'Kommt-Buchung erkannt bei Nummer
             istKGBuchung = True
         End If
 
@@ -327,11 +327,11 @@ Partial Public Class BookingService
             If AFunktion = kt100_Var.BuFunction.KstFunction Then
                 ASA = "A"
             Else
-                If PrefKommt.Length > 0 Then
+                If Pref.Length > 0 Then
                     ASA = "K"
                     ' With the same prefix for Kommt and Gehen the direction cannot be told apart,
                     ' so no record type is set.
-                    If PrefKommt = PrefGeht Then ASA = ""
+                    If Pref = PrefGeht Then ASA = ""
 
                 End If
 
@@ -342,39 +342,39 @@ Partial Public Class BookingService
                 End Select
             End If
 
-            APref = PrefKommt
+            APref = Pref
 
             ' Strips the prefix: prefix "K1" and input "K1004711" leave "004711", which T910Read
             ' later reads as 4711.
-            bmNr = Mid(bmNr, PrefKommt.Length + 1)
+            bmNr = Mid(bmNr, Pref.Length + 1)
             AFunktion = kt100_Var.BuFunction.KgFunction
         End If
 
         '   2.    Gehen-Buchung ?
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
-            PrefKommt = clv_TrmParams.GetValue("X998_KGGEHT")              ' Pref 2 CLV 998
+            Pref = clv_TrmParams.GetValue("X998_KGGEHT")              ' Pref 2 CLV 998
 
-            If PrefKommt.Length > 0 Then isKG = True
+            If Pref.Length > 0 Then isKG = True
 
-            If PrefKommt.Length > 0 And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then   'Prefix für Kommt oder Gehen Buchung ???? NEU 26.11.18
+            If Pref.Length > 0 And Mid(bmNr, 1, Pref.Length) = Pref Then   'Prefix für Kommt oder Gehen Buchung ???? NEU 26.11.18
                 istKGBuchung = True
             End If
 
             ' Reached only when a Kommt prefix is set but did not match. With an empty Gehen
             ' prefix, every number not starting with "$" becomes a departure booking, and the
             ' number keeps all its characters.
-            If PrefKommt.Length = 0 And Mid(bmNr, 1, 1) <> "$" Then                   'Kommt-Buchung erkannt bei Nummer
+            If Pref.Length = 0 And Mid(bmNr, 1, 1) <> "$" Then                   'Kommt-Buchung erkannt bei Nummer
                 istKGBuchung = True
             End If
 
             If istKGBuchung Then
-                If Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
+                If Mid(bmNr, 1, Pref.Length) = Pref Then
 
                     AFunktion = kt100_Var.BuFunction.KgFunction
-                    APref = PrefKommt
+                    APref = Pref
                     ASA = "G"
-                    bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                    bmNr = Mid(bmNr, Pref.Length + 1)
 
                 End If
 
@@ -382,37 +382,37 @@ Partial Public Class BookingService
         End If
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
-            PrefKommt = clv_TrmParams.GetValue("X998_KST")   ' Pref 3 CLV 998
-            If PrefKommt.Length > 0 _
-                    And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
+            Pref = clv_TrmParams.GetValue("X998_KST")   ' Pref 3 CLV 998
+            If Pref.Length > 0 _
+                    And Mid(bmNr, 1, Pref.Length) = Pref Then
                 AFunktion = kt100_Var.BuFunction.KstFunction
-                APref = PrefKommt
+                APref = Pref
                 ASA = "A"
-                bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                bmNr = Mid(bmNr, Pref.Length + 1)
             End If
         End If
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
 
-            PrefKommt = clv_TrmParams.GetValue("X998_ARBMAS")    'SA Satzart für TA 950
-            If PrefKommt.Length > 0 _
-                    And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
+            Pref = clv_TrmParams.GetValue("X998_ARBMAS")    'SA Satzart für TA 950
+            If Pref.Length > 0 _
+                    And Mid(bmNr, 1, Pref.Length) = Pref Then
                 AFunktion = kt100_Var.BuFunction.T905Function            ' hier kein Kommt/Gehen-Buchung, sondern die 905 aufrufen
-                APref = PrefKommt
-                bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                APref = Pref
+                bmNr = Mid(bmNr, Pref.Length + 1)
                 RetNr = bmNr
             End If
         End If
 
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
-            PrefKommt = clv_TrmParams.GetValue("X998_PAUSE")   ' NEU 27.1.14, Handling neu
+            Pref = clv_TrmParams.GetValue("X998_PAUSE")   ' NEU 27.1.14, Handling neu
 
-            If PrefKommt.Length > 0 _
-            And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
+            If Pref.Length > 0 _
+            And Mid(bmNr, 1, Pref.Length) = Pref Then
                 AFunktion = kt100_Var.BuFunction.acfPause
-                APref = PrefKommt
-                bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                APref = Pref
+                bmNr = Mid(bmNr, Pref.Length + 1)
 
                 ' Pause numbers become "Z" plus the rest, e.g. prefix "P" and "P12" give "Z12".
                 ' Pruef_PNr keys on the leading "Z", and T910Read rejects the value as
@@ -424,13 +424,13 @@ Partial Public Class BookingService
         End If
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
-            PrefKommt = clv_TrmParams.GetValue("X998_INFO")   ' NEU 27.1.14, Handling neu
+            Pref = clv_TrmParams.GetValue("X998_INFO")   ' NEU 27.1.14, Handling neu
 
-            If PrefKommt.Length > 0 _
-            And Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
+            If Pref.Length > 0 _
+            And Mid(bmNr, 1, Pref.Length) = Pref Then
                 AFunktion = kt100_Var.BuFunction.acfInfo                  ' 18.1.19 vorher Z = Pause
-                APref = PrefKommt
-                bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                APref = Pref
+                bmNr = Mid(bmNr, Pref.Length + 1)
 
                 ' Info numbers get a leading "I" the same way, so they never match a personnel
                 ' number either.
@@ -443,13 +443,13 @@ Partial Public Class BookingService
         If ACheckFA Then
             ' 3. Prefix für FA-Nummer ?
             If AFunktion = kt100_Var.BuFunction.acfNone Then 'Prefix für FA-Nummer 
-                PrefKommt = clv_TrmParams.GetValue("X998_FA")
+                Pref = clv_TrmParams.GetValue("X998_FA")
                 ' No length guard here: an empty X998_FA matches every number and gives
                 ' TA05Function without stripping anything.
-                If Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
-                    APref = PrefKommt
+                If Mid(bmNr, 1, Pref.Length) = Pref Then
+                    APref = Pref
                     ASA = ""
-                    bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                    bmNr = Mid(bmNr, Pref.Length + 1)
                     AFunktion = kt100_Var.BuFunction.TA05Function
                 Else
 
@@ -487,14 +487,14 @@ Partial Public Class BookingService
 
 
         If AFunktion = kt100_Var.BuFunction.acfNone Then
-            PrefKommt = clv_TrmParams.GetValue("X998_GKAUF")      'Groß-/Kleinauftrag
+            Pref = clv_TrmParams.GetValue("X998_GKAUF")      'Groß-/Kleinauftrag
             ' An empty X998_GKAUF likewise matches every number, which gives the same result as
             ' the default below.
-            If Mid(bmNr, 1, PrefKommt.Length) = PrefKommt Then
-                APref = PrefKommt
+            If Mid(bmNr, 1, Pref.Length) = Pref Then
+                APref = Pref
                 AFunktion = kt100_Var.BuFunction.KgFunction
                 ASA = ""
-                bmNr = Mid(bmNr, PrefKommt.Length + 1)
+                bmNr = Mid(bmNr, Pref.Length + 1)
             End If
         End If
 
