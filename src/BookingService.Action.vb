@@ -488,12 +488,12 @@ Partial Public Class BookingService
         Dim lv_dr As DataRow
         Dim lv_P As Object = Nothing
         Dim i As Integer
-        Dim lv_Name As String = ""
-        Dim lv_Vorname As String = ""
-        Dim lv_Msg1 As String = ""
-        Dim lv_Msg2 As String = ""
-        Dim lv_Info1 As String = ""
-        Dim lv_Info2 As String = ""
+        Dim lv_Sa As String = ""
+        Dim lv_Kst As String = ""
+        Dim lv_KstLast As String = ""
+        Dim lv_TSLast As String = ""
+        Dim lv_T905Last As String = ""
+        Dim lv_TA29Last As String = ""
 
 
         kt001_PruefPnr_GetPersNr = False
@@ -517,7 +517,7 @@ Partial Public Class BookingService
 
                         If T910Read(SysVar.G_TerminalServer, False, lv_dr("T951_PersNr"), kt100_Var.PersonTable, kt100_Var.PersonRow) Then
 
-                            lv_ret = CheckKommt(lv_Name, lv_Vorname, lv_Name, lv_Msg1, lv_Msg2, lv_Info1, lv_Info2)
+                            lv_ret = CheckKommt(lv_Sa, lv_Kst, lv_Sa, lv_KstLast, lv_TSLast, lv_T905Last, lv_TA29Last)
                             If lv_ret.Length = 0 Then
                                 kt001_PruefPnr_GetPersNr = True
                                 Exit For
@@ -555,7 +555,7 @@ Partial Public Class BookingService
                           ByRef AktAction As Integer, ByVal AFARueckEnd As Boolean, ByVal APlatzPerson As Boolean, _
                           ByRef ATA22Dauer As Object, ByRef AFA As Integer) As String
         Dim lv_Msg As String = ""
-        Dim lv_TA06Key As String = ""
+        Dim lv_KstNr As String = ""
         Dim lv_INNr As Long
 
         If Not kt100_Var.PersonRow Is Nothing Then
@@ -593,7 +593,7 @@ Partial Public Class BookingService
             End If
 
             If Not kt100_Var.CostCentreRow Is Nothing And Not kt100_Var.WorkplaceRow Is Nothing Then
-                lv_TA06Key = kt100_Var.CostCentreRow("T904_Nr")
+                lv_KstNr = kt100_Var.CostCentreRow("T904_Nr")
 
             Else
                 ' Without a network the cost centre is not looked up and CostCentreRow keeps its
@@ -606,7 +606,7 @@ Partial Public Class BookingService
                                 kt100_Var.CostCentreRow = DataService.T904Get(kt100_Var.WorkplaceRow("T905_KstNr"))
                                 If Not kt100_Var.CostCentreRow Is Nothing Then
 
-                                    lv_TA06Key = kt100_Var.CostCentreRow("T904_Nr")
+                                    lv_KstNr = kt100_Var.CostCentreRow("T904_Nr")
                                 End If
 
                             End If
