@@ -124,8 +124,8 @@ Partial Public Class BookingService
 
         Pruef_PNrFkt = False
 
-        ' Only KgFunction and TA05Function set AktAction. For every other value it keeps what the caller
-        ' passed in, and the result stays False.
+        ' Only KgFunction and TA05Function set AktAction. For every other value it keeps what the
+        ' caller passed in, and the result stays False.
         Select Case ABuFunction
             Case kt100_Var.BuFunction.KgFunction 'Kommen Gehen, erzeugen Status M
                 Pruef_PNrFkt = HandleKgFunction(AActiveFkt1, ASerial, AktAction, AScanTyp, AMsg)
